@@ -1,0 +1,5 @@
+Public Class wm_class
+
+	Public Const WM_log As Integer = 3000
+
+End Class
