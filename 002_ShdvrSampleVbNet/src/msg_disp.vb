@@ -1,5 +1,5 @@
 Imports System.Runtime.InteropServices
-Imports ShdvrSampleVbNet.Prilavel
+Imports Prilavel
 
 Public Class msg_disp
 
