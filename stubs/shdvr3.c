@@ -88,8 +88,11 @@ int SECS_add_msg_item(TMSG_DEF *m, int code, int dlen, const void *val)
     if (m->len + 1 + nlen + bytes > m->max_len) return EI_DEF_MSG_LEN_ERR;
     *p++ = code | nlen;
     for (i = nlen - 1; i >= 0; i--) *p++ = length >> (8 * i);
-    if (code == 0x40 || code == 0x44) {       /* text: up to its NUL, padded with spaces */
+    if (code == 0x40 || code == 0x44) {
+        /* Text up to its NUL, padded with spaces. Mono hands text on in UTF-8, which it also
+           expects back: a character that the length would cut in two is left out. */
         int n = val ? (int)strnlen(val, bytes) : 0;
+        if (n == bytes) while (n > 0 && (((const unsigned char *)val)[n] & 0xC0) == 0x80) n--;
         memcpy(p, val, n);
         memset(p + n, ' ', bytes - n);
     } else if (val) {

@@ -741,9 +741,8 @@ namespace PrinoRix
           // The text box is hidden while it is refilled, so it does not redraw once for every
           // appended line.
           txtLog.Visible = false;                   // リストボックスの更新の際に見えない様にする
-          // The loop stops one short of the end, so the line just added is not copied back into
-          // the text box.
-          for(int i=0; i< (LogList.Items.Count-1);i++ )
+          // Every line is copied back, the one just added included.
+          for(int i=0; i< LogList.Items.Count;i++ )
           {
             txtLog.AppendText( LogList.Items[i].ToString() );
           }

@@ -1,0 +1,187 @@
+using System.Diagnostics;
+using System.Drawing;
+using System.Linq;
+using System.Text.RegularExpressions;
+using System.Windows.Forms;
+using Prilavel;
+using Xunit;
+
+namespace PrinoRix.Tests
+{
+    /// <summary>The jobs of the form over two channels joined to each other, behind the licence check.</summary>
+    public class JobTests
+    {
+        /// <summary>
+        /// Clicks button on the selected channel: the request goes out, is answered with tree by
+        /// the other channel's poll thread, which logs both, and the reply has the request's
+        /// system bytes.
+        /// </summary>
+        static void SendsAndIsAnswered(Rig rig, string button, string request, string reply, string tree)
+        {
+            rig.Click(button);
+            string sybt = Regex.Match(rig.Message("[S] " + request + " W=1"), "sybt=(\\w{8})").Groups[1].Value;
+            Assert.NotEqual("00000000", sybt);
+            Assert.EndsWith(" : " + tree, rig.Message("[R] " + reply + " W=0 sybt=" + sybt));
+            Assert.True(Rig.WaitFor(() => rig.Messages().Any(m => m[0].StartsWith("[S] " + reply + " W=0 sybt=" + sybt))));
+            rig.Message("[R] " + request + " W=1 sybt=" + sybt);
+        }
+
+        [Fact]
+        public void Open_BothEndsGetSelected_StatusAndIndicatorShowIt()
+        {
+            using (var rig = new Rig())
+            {
+                rig.StartBehindLicence();
+                rig.OpenBoth();
+                Assert.Contains(" * CH-2 open result=0\r\n * CH-1 open result=0\r\n", rig.Log);
+                Assert.NotNull(rig.Field<poll_msg[]>("poll_tab")[1]);
+                Assert.NotNull(rig.Field<poll_msg[]>("poll_tab")[2]);
+                rig.Click("btnStatus");
+                Assert.EndsWith(" * CH-1 status = 3\r\n    HSMS selected\r\n", rig.Log);
+                Assert.True(Rig.WaitFor(() => rig.Field<Button>("btnChStatus").BackColor == Color.Lime, pump: true));
+
+                rig.Channel = 3;
+                rig.Click("btnStatus");
+                Assert.EndsWith(" * CH-3 status = 0\r\n    HSMS not selected\r\n", rig.Log);
+                Assert.True(Rig.WaitFor(() => rig.Field<Button>("btnChStatus").BackColor == Color.Black, pump: true));
+
+                rig.Channel = 5;
+                rig.Click("btnOpen");
+                Assert.Contains(" * CH-5 open result=2\r\n", rig.Log);
+            }
+        }
+
+        [Fact]
+        public void HostSide_EveryRequestOnCh1_IsAnsweredByCh2()
+        {
+            using (var rig = new Rig())
+            {
+                rig.StartBehindLicence();
+                rig.OpenBoth();
+                SendsAndIsAnswered(rig, "btnHS1F13", "S1F13", "S1F14", "<L 2 <B[1] = 0> <L 2 <A[6] = \"MODEL1\"> <A[6] = \"SOFTR1\"> > >");
+                SendsAndIsAnswered(rig, "btnS1F15", "S1F15", "S1F16", "<B[1] = 0>");
+                SendsAndIsAnswered(rig, "btnS1F17", "S1F17", "S1F18", "<B[1] = 0>");
+                SendsAndIsAnswered(rig, "btnS2F31", "S2F31", "S2F32", "<B[1] = 0>");
+                SendsAndIsAnswered(rig, "btnS3F17", "S3F17", "S3F18", "<L 2 <U1[1] = 0> <L 0> >");
+                SendsAndIsAnswered(rig, "btnS2F41", "S2F41", "S2F42", "<L 2 <B[1] = 0> <L 0> >");
+                SendsAndIsAnswered(rig, "btnS8F1", "S8F1", "S8F0", "");
+                Assert.Equal(7, Regex.Matches(rig.Log, "\r\n          -> send ei=0\r\n").Count);
+            }
+        }
+
+        [Fact]
+        public void EquipmentSide_EveryRequestOnCh2_IsAnsweredByCh1()
+        {
+            using (var rig = new Rig())
+            {
+                rig.StartBehindLicence();
+                rig.OpenBoth();
+                rig.Channel = 2;
+                SendsAndIsAnswered(rig, "btnES1F13", "S1F13", "S1F14", "<L 2 <B[1] = 0> <L 0> >");
+                SendsAndIsAnswered(rig, "btnS5F1", "S5F1", "S5F2", "<B[1] = 0>");
+                SendsAndIsAnswered(rig, "btnS6F11", "S6F11", "S6F12", "<B[1] = 0>");
+            }
+        }
+
+        [Fact]
+        public void ContinuousS6F11_SendsAboutOnceASecond_UntilStopped()
+        {
+            using (var rig = new Rig())
+            {
+                rig.StartBehindLicence();
+                rig.OpenBoth();
+                rig.Channel = 2;
+                var clock = Stopwatch.StartNew();
+                rig.Click("btnS6F11Cont");
+                Assert.True(rig.Field<Button>("btnS6F11Stop").Enabled);
+                Assert.True(Rig.WaitFor(() => rig.Messages().Count(m => m[0].StartsWith("[R] S6F12 W=0")) >= 3));
+                Assert.InRange(clock.ElapsedMilliseconds, 1800, 5000);
+
+                rig.Click("btnS6F11Stop");
+                Assert.False(rig.Field<Button>("btnS6F11Stop").Enabled);
+                Assert.True(rig.Field<Button>("btnS6F11Cont").Enabled);
+                var sent = rig.Messages().Where(m => m[0].StartsWith("[S] S6F11 W=1")).ToList();
+                foreach (var m in sent)
+                    rig.Message("[R] S6F12 W=0 " + Regex.Match(m[0], "sybt=\\w{8}").Value);
+            }
+        }
+
+        [Fact]
+        public void Close_EndsTheChannelsPollAndTheSender_AndTheOtherEndDropsOut()
+        {
+            using (var rig = new Rig())
+            {
+                rig.StartBehindLicence();
+                rig.OpenBoth();
+                rig.Click("btnS6F11Cont");
+                rig.Click("btnClose");
+                Assert.Contains(" * CH-1 close result=0\r\n", rig.Log);
+                Assert.Null(rig.Field<poll_msg[]>("poll_tab")[1]);
+                Assert.Null(rig.Field<send_s6f11>("s6f11_class"));
+                Assert.Equal(0, Shdvr.GetStatus(1));
+                Assert.True(Rig.WaitFor(() => Shdvr.GetStatus(2) != 3));
+            }
+        }
+
+        [Fact]
+        public void Terminate_EndsEveryPoll_AndClosingTheFormTerminatesToo()
+        {
+            using (var rig = new Rig())
+            {
+                rig.StartBehindLicence();
+                rig.OpenBoth();
+                rig.Click("btnTerminate");
+                Assert.EndsWith(" * Driver Termination OK\r\n", rig.Log);
+                Assert.All(rig.Field<poll_msg[]>("poll_tab"), Assert.Null);
+                Assert.Equal(Color.Black, rig.Field<Button>("btnChStatus").BackColor);
+                Assert.True(rig.Field<Button>("btnStart").Enabled);
+                Assert.Equal(0, Shdvr.GetStatus(2));
+
+                rig.StartBehindLicence();
+                Assert.Equal(0, Shdvr.Open(2));
+                rig.Form.Close();
+                Assert.Equal(0, Shdvr.GetStatus(2));
+            }
+        }
+
+        [Fact]
+        public void ProductInfo_NamesTheChannelsOfCommDef()
+        {
+            using (var rig = new Rig())
+            {
+                rig.Click("btnStart");
+                rig.Click("btnGetSN");
+                Assert.Matches("\r\n\\*----- 製品情報 -----\r\n.*comm.def, channels 1 2\r\n\r\n$", rig.Log);
+            }
+        }
+
+        [Fact]
+        public void Log_PastItsLimit_DropsTheOldest500_AndKeepsTheNewestInTheTextBox()
+        {
+            using (var rig = new Rig())
+            {
+                for (int i = 1; i <= 3001; i++) rig.Form.OutLog("line " + i);
+                var lines = formMain.LogList.Items.Cast<string>().ToList();
+                Assert.Equal(2501, lines.Count);
+                Assert.Equal("line 501\r\n", lines[0]);
+                Assert.Equal(string.Concat(lines), rig.Log);
+                Assert.EndsWith("line 3001\r\n", rig.Log);
+            }
+        }
+
+        [Fact]
+        public void Request_NobodyAnswers_EndsInT3Timeout()
+        {
+            using (var rig = new Rig())
+            {
+                rig.StartBehindLicence();
+                Assert.Equal(0, Shdvr.Open(2));     // no poll thread answers on this end
+                rig.Click("btnOpen");
+                Assert.True(Rig.WaitFor(() => Shdvr.GetStatus(1) == 3));
+                rig.Click("btnS1F15");
+                Assert.Contains("\r\n          -> send ei=13\r\n", rig.Log);
+                Assert.DoesNotContain(rig.Messages(), m => m[0].StartsWith("[R] S1F16"));
+            }
+        }
+    }
+}
