@@ -1,0 +1,161 @@
+Imports System.Text.RegularExpressions
+Imports Prilavel
+
+''' <summary>The jobs of the form over two channels joined to each other, behind the licence check.</summary>
+Public Class JobTests
+
+    ''' <summary>
+    ''' Clicks button on the selected channel: the request goes out, is answered with tree by the
+    ''' other channel's poll thread, which logs both, and the reply has the request's system bytes.
+    ''' </summary>
+    Private Shared Sub SendsAndIsAnswered(ByVal rig As Rig, ByVal button As String, ByVal request As String, ByVal reply As String, ByVal tree As String)
+        rig.Click(button)
+        Dim sybt As String = Regex.Match(rig.Message("[S] " & request & " W=1"), "sybt=(\w{8})").Groups(1).Value
+        Assert.NotEqual("00000000", sybt)
+        Assert.EndsWith(" : " & tree, rig.Message("[R] " & reply & " W=0 sybt=" & sybt))
+        Assert.True(Rig.WaitFor(Function() rig.Messages().Any(Function(m) m(0).StartsWith("[S] " & reply & " W=0 sybt=" & sybt))))
+        rig.Message("[R] " & request & " W=1 sybt=" & sybt)
+    End Sub
+
+    <Fact>
+    Public Sub Open_BothEndsGetSelected_StatusAndIndicatorShowIt()
+        Using rig As New Rig()
+            rig.StartBehindLicence()
+            rig.OpenBoth()
+            Assert.Contains(" * CH-2 open result=0" & vbCrLf & " * CH-1 open result=0" & vbCrLf, rig.Log)
+            Assert.NotNull(rig.Field(Of formMain.poll_msg())("poll_tab")(1))
+            Assert.NotNull(rig.Field(Of formMain.poll_msg())("poll_tab")(2))
+            rig.Click("btnStatus")
+            Assert.EndsWith(" * CH-1 status = 3" & vbCrLf & "    HSMS selected" & vbCrLf, rig.Log)
+            Assert.True(Rig.WaitFor(Function() rig.Field(Of Button)("btnChStatus").BackColor = Color.Lime, pump:=True))
+
+            rig.Channel = 3
+            rig.Click("btnStatus")
+            Assert.EndsWith(" * CH-3 status = 0" & vbCrLf & "    HSMS not selected" & vbCrLf, rig.Log)
+            Assert.True(Rig.WaitFor(Function() rig.Field(Of Button)("btnChStatus").BackColor = Color.Black, pump:=True))
+
+            rig.Channel = 5
+            rig.Click("btnOpen")
+            Assert.Contains(" * CH-5 open result=2" & vbCrLf, rig.Log)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub HostSide_EveryRequestOnCh1_IsAnsweredByCh2()
+        Using rig As New Rig()
+            rig.StartBehindLicence()
+            rig.OpenBoth()
+            SendsAndIsAnswered(rig, "btnHS1F13", "S1F13", "S1F14", "<L 2 <B[1] = 0> <L 2 <A[6] = ""MODEL1""> <A[6] = ""SOFTR1""> > >")
+            SendsAndIsAnswered(rig, "btnS1F15", "S1F15", "S1F16", "<B[1] = 0>")
+            SendsAndIsAnswered(rig, "btnS1F17", "S1F17", "S1F18", "<B[1] = 0>")
+            SendsAndIsAnswered(rig, "btnS2F31", "S2F31", "S2F32", "<B[1] = 0>")
+            SendsAndIsAnswered(rig, "btnS3F17", "S3F17", "S3F18", "<L 2 <U1[1] = 0> <L 0> >")
+            SendsAndIsAnswered(rig, "btnS2F41", "S2F41", "S2F42", "<L 2 <B[1] = 0> <L 0> >")
+            SendsAndIsAnswered(rig, "btnS8F1", "S8F1", "S8F0", "")
+            Assert.Equal(7, Regex.Matches(rig.Log, vbCrLf & "          -> send ei=0" & vbCrLf).Count)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub EquipmentSide_EveryRequestOnCh2_IsAnsweredByCh1()
+        Using rig As New Rig()
+            rig.StartBehindLicence()
+            rig.OpenBoth()
+            rig.Channel = 2
+            SendsAndIsAnswered(rig, "btnES1F13", "S1F13", "S1F14", "<L 2 <B[1] = 0> <L 0> >")
+            SendsAndIsAnswered(rig, "btnS5F1", "S5F1", "S5F2", "<B[1] = 0>")
+            SendsAndIsAnswered(rig, "btnS6F11", "S6F11", "S6F12", "<B[1] = 0>")
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ContinuousS6F11_SendsAboutOnceASecond_UntilStopped()
+        Using rig As New Rig()
+            rig.StartBehindLicence()
+            rig.OpenBoth()
+            rig.Channel = 2
+            Dim clock As Stopwatch = Stopwatch.StartNew()
+            rig.Click("btnS6F11Cont")
+            Assert.True(rig.Field(Of Button)("btnS6F11Stop").Enabled)
+            Assert.True(Rig.WaitFor(Function() rig.Messages().Where(Function(m) m(0).StartsWith("[R] S6F12 W=0")).Count() >= 3))
+            Assert.InRange(clock.ElapsedMilliseconds, 1800, 5000)
+
+            rig.Click("btnS6F11Stop")
+            Assert.False(rig.Field(Of Button)("btnS6F11Stop").Enabled)
+            Assert.True(rig.Field(Of Button)("btnS6F11Cont").Enabled)
+            For Each m In rig.Messages().Where(Function(x) x(0).StartsWith("[S] S6F11 W=1")).ToList()
+                rig.Message("[R] S6F12 W=0 " & Regex.Match(m(0), "sybt=\w{8}").Value)
+            Next
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Close_EndsTheChannelsPollAndTheSender_AndTheOtherEndDropsOut()
+        Using rig As New Rig()
+            rig.StartBehindLicence()
+            rig.OpenBoth()
+            rig.Click("btnS6F11Cont")
+            rig.Click("btnClose")
+            Assert.Contains(" * CH-1 close result=0" & vbCrLf, rig.Log)
+            Assert.Null(rig.Field(Of formMain.poll_msg())("poll_tab")(1))
+            Assert.Null(rig.Field(Of send_s6f11)("s6f11_class"))
+            Assert.Equal(0, Shdvr.GetStatus(1))
+            Assert.True(Rig.WaitFor(Function() Shdvr.GetStatus(2) <> 3))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Terminate_EndsEveryPoll_AndClosingTheFormTerminatesToo()
+        Using rig As New Rig()
+            rig.StartBehindLicence()
+            rig.OpenBoth()
+            rig.Click("btnTerminate")
+            Assert.EndsWith(" * Driver Termination OK" & vbCrLf, rig.Log)
+            Assert.All(rig.Field(Of formMain.poll_msg())("poll_tab"), Sub(p) Assert.Null(p))
+            Assert.Equal(Color.Black, rig.Field(Of Button)("btnChStatus").BackColor)
+            Assert.True(rig.Field(Of Button)("btnStart").Enabled)
+            Assert.Equal(0, Shdvr.GetStatus(2))
+
+            rig.StartBehindLicence()
+            Assert.Equal(0, Shdvr.Open(2))
+            rig.Form.Close()
+            Assert.Equal(0, Shdvr.GetStatus(2))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ProductInfo_NamesTheChannelsOfCommDef()
+        Using rig As New Rig()
+            rig.Click("btnStart")
+            rig.Click("btnGetSN")
+            Assert.Matches(vbCrLf & "\*----- 製品情報 -----" & vbCrLf & ".*comm.def, channels 1 2" & vbCrLf & vbCrLf & "$", rig.Log)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Log_PastItsLimit_DropsTheOldest500_AndKeepsTheNewestInTheTextBox()
+        Using rig As New Rig()
+            For i As Integer = 1 To 3001
+                rig.Form.OutLog("line " & i)
+            Next
+            Dim lines As List(Of String) = formMain.LogList.Items.Cast(Of String)().ToList()
+            Assert.Equal(2501, lines.Count)
+            Assert.Equal("line 501" & vbCrLf, lines(0))
+            Assert.Equal(String.Concat(lines), rig.Log)
+            Assert.EndsWith("line 3001" & vbCrLf, rig.Log)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Request_NobodyAnswers_EndsInT3Timeout()
+        Using rig As New Rig()
+            rig.StartBehindLicence()
+            Assert.Equal(0, Shdvr.Open(2))     ' no poll thread answers on this end
+            rig.Click("btnOpen")
+            Assert.True(Rig.WaitFor(Function() Shdvr.GetStatus(1) = 3))
+            rig.Click("btnS1F15")
+            Assert.Contains(vbCrLf & "          -> send ei=13" & vbCrLf, rig.Log)
+            Assert.DoesNotContain(rig.Messages(), Function(m) m(0).StartsWith("[R] S1F16"))
+        End Using
+    End Sub
+End Class
