@@ -4,6 +4,7 @@ using System.Diagnostics;
 using System.IO;
 using System.Linq;
 using System.Reflection;
+using System.Text.RegularExpressions;
 using System.Threading;
 using System.Windows.Forms;
 using Prilavel;
@@ -83,16 +84,20 @@ namespace PrinoRix.Tests
             return true;
         }
 
-        /// <summary>The messages in the log, each as its header line and its item lines.</summary>
+        /// <summary>
+        /// The messages in the log, each as its header line and its item lines. A handler's
+        /// "-> send" line may land inside a message that a poll thread is showing: it is left out.
+        /// </summary>
         public List<List<string>> Messages()
         {
             var list = new List<List<string>>();
             List<string> open = null;
-            foreach (string line in Log.Split(new[] { "\r\n" }, StringSplitOptions.None))
+            string log = Regex.Replace(Log, "          -> send ei=-?\\d+\r\n", "");
+            foreach (string line in log.Split(new[] { "\r\n" }, StringSplitOptions.None))
             {
                 if (line.StartsWith("[S] ") || line.StartsWith("[R] "))
                     list.Add(open = new List<string> { line });
-                else if (open != null && line.StartsWith("      ") && !line.Contains("->"))
+                else if (open != null && line.StartsWith("      "))
                     open.Add(line);
                 else
                     open = null;

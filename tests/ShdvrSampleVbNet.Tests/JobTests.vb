@@ -52,7 +52,7 @@ Public Class JobTests
             SendsAndIsAnswered(rig, "btnS3F17", "S3F17", "S3F18", "<L 2 <U1[1] = 0> <L 0> >")
             SendsAndIsAnswered(rig, "btnS2F41", "S2F41", "S2F42", "<L 2 <B[1] = 0> <L 0> >")
             SendsAndIsAnswered(rig, "btnS8F1", "S8F1", "S8F0", "")
-            Assert.Equal(7, Regex.Matches(rig.Log, vbCrLf & "          -> send ei=0" & vbCrLf).Count)
+            Assert.Equal(7, Regex.Matches(rig.Log, "          -> send ei=0" & vbCrLf).Count)
         End Using
     End Sub
 

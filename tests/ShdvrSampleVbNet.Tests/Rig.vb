@@ -1,5 +1,6 @@
 Imports System.IO
 Imports System.Reflection
+Imports System.Text.RegularExpressions
 Imports System.Threading
 
 ''' <summary>
@@ -87,15 +88,19 @@ Public NotInheritable Class Rig
         Return True
     End Function
 
-    ''' <summary>The messages in the log, each as its header line and its item lines.</summary>
+    ''' <summary>
+    ''' The messages in the log, each as its header line and its item lines. A handler's "-> send"
+    ''' line may land inside a message that a poll thread is showing: it is left out.
+    ''' </summary>
     Public Function Messages() As List(Of List(Of String))
         Dim list As New List(Of List(Of String))
         Dim open As List(Of String) = Nothing
-        For Each line As String In Log.Split({vbCrLf}, StringSplitOptions.None)
+        Dim text As String = Regex.Replace(Log, "          -> send ei=-?\d+" & vbCrLf, "")
+        For Each line As String In text.Split({vbCrLf}, StringSplitOptions.None)
             If line.StartsWith("[S] ") OrElse line.StartsWith("[R] ") Then
                 open = New List(Of String) From {line}
                 list.Add(open)
-            ElseIf open IsNot Nothing AndAlso line.StartsWith("      ") AndAlso Not line.Contains("->") Then
+            ElseIf open IsNot Nothing AndAlso line.StartsWith("      ") Then
                 open.Add(line)
             Else
                 open = Nothing
