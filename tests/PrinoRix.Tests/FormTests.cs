@@ -1,3 +1,5 @@
+using System;
+using System.IO;
 using System.Linq;
 using System.Collections.Generic;
 using System.Threading;
@@ -40,18 +42,17 @@ namespace PrinoRix.Tests
         }
 
         [Fact]
-        public void Start_IsRefusedForWantOfALicence_OrWithoutCommDef()
+        public void Start_WithoutCommDef_IsAnError_WithTheShippedOne_IsRefusedForWantOfALicence()
         {
-            using (var rig = new Rig())
-            {
-                rig.Click("btnStart");
-                Assert.StartsWith("!!! Failed in Licensing procedure.", rig.Log);
-                Assert.True(rig.Field<Button>("btnStart").Enabled);
-            }
             using (var rig = new Rig(commDef: false))
             {
                 rig.Click("btnStart");
                 Assert.Equal(" ! Start error\r\n", rig.Log);
+
+                File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "comm.def"), "comm.def");
+                rig.Click("btnStart");
+                Assert.EndsWith("\r\n!!! Failed in Licensing procedure. Please try again\n\r\n", rig.Log);
+                Assert.True(rig.Field<Button>("btnStart").Enabled);
             }
         }
 

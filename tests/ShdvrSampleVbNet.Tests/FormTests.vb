@@ -1,3 +1,4 @@
+Imports System.IO
 Imports System.Threading
 
 Public Class FormTests
@@ -30,15 +31,17 @@ Public Class FormTests
     End Sub
 
     <Fact>
-    Public Sub Start_IsRefusedForWantOfALicence_OrWithoutCommDef()
-        Using rig As New Rig()
-            rig.Click("btnStart")
-            Assert.Equal(" ! Start error" & vbCrLf, rig.Log)
-            Assert.True(rig.Field(Of Button)("btnStart").Enabled)
-        End Using
+    Public Sub Start_WithoutCommDef_IsAnError_WithTheShippedOne_IsRefusedForWantOfALicence()
         Using rig As New Rig(commDef:=False)
             rig.Click("btnStart")
             Assert.Equal(" ! Start error" & vbCrLf, rig.Log)
+
+            File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "comm.def"), "comm.def")
+            rig.Click("btnStart")
+            Assert.Equal(" ! Start error" & vbCrLf & " ! Start error" & vbCrLf, rig.Log)
+            Assert.True(rig.Field(Of Button)("btnStart").Enabled)
+            rig.Click("btnGetSN")
+            Assert.Contains("comm.def, channels 1 2", rig.Log)
         End Using
     End Sub
 
