@@ -1,6 +1,8 @@
+using System;
 using System.Diagnostics;
 using System.Drawing;
 using System.Linq;
+using System.Runtime.InteropServices;
 using System.Text.RegularExpressions;
 using System.Windows.Forms;
 using Prilavel;
@@ -166,6 +168,26 @@ namespace PrinoRix.Tests
                 Assert.Equal("line 501\r\n", lines[0]);
                 Assert.Equal(string.Concat(lines), rig.Log);
                 Assert.EndsWith("line 3001\r\n", rig.Log);
+            }
+        }
+
+        [Fact]
+        public void S1F13_WithABodyOtherThanAnEmptyListOrAListOfTwo_IsDenied()
+        {
+            using (var rig = new Rig())
+            {
+                rig.StartBehindLicence();
+                rig.OpenBoth();
+                var msg = new Shdvr.TMSG_DEF();
+                IntPtr sbuf = Marshal.AllocCoTaskMem(64), rbuf = Marshal.AllocCoTaskMem(64);
+                int rlen = 0;
+                Shdvr.set_msg_head(ref msg, sbuf, 64, 1, 13, 1, new byte[4]);
+                int len = Shdvr.add_msg_item(ref msg, Shdvr.I_L, 1, IntPtr.Zero);
+                len = Shdvr.add_msg_item(ref msg, Shdvr.I_A, 6, "EQ1000");
+                Assert.Equal(0, Shdvr.SendRecv(1, sbuf, len, rbuf, 64, ref rlen, IntPtr.Zero));
+                Marshal.FreeCoTaskMem(sbuf);
+                Marshal.FreeCoTaskMem(rbuf);
+                Assert.True(Rig.WaitFor(() => rig.Log.Contains("[S] S1F14") && rig.Message("[S] S1F14").EndsWith(" : <L 2 <B[1] = 1> <L 0> >")));
             }
         }
 

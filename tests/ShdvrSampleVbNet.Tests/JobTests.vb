@@ -1,4 +1,5 @@
 Imports System.Text.RegularExpressions
+Imports System.Runtime.InteropServices
 Imports Prilavel
 
 ''' <summary>The jobs of the form over two channels joined to each other, behind the licence check.</summary>
@@ -143,6 +144,24 @@ Public Class JobTests
             Assert.Equal("line 501" & vbCrLf, lines(0))
             Assert.Equal(String.Concat(lines), rig.Log)
             Assert.EndsWith("line 3001" & vbCrLf, rig.Log)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub S1F13_WithABodyOtherThanAnEmptyListOrAListOfTwo_IsDenied()
+        Using rig As New Rig()
+            rig.StartBehindLicence()
+            rig.OpenBoth()
+            Dim msg As New Shdvr.TMSG_DEF
+            Dim sbuf As IntPtr = Marshal.AllocCoTaskMem(64), rbuf As IntPtr = Marshal.AllocCoTaskMem(64)
+            Dim rlen As Integer = 0
+            Shdvr.set_msg_head(msg, sbuf, 64, 1, 13, 1, New Byte(3) {})
+            Dim len As Integer = Shdvr.add_msg_item(msg, Shdvr.I_L, 1, IntPtr.Zero)
+            len = Shdvr.add_msg_item(msg, Shdvr.I_A, 6, "EQ1000")
+            Assert.Equal(0, Shdvr.SendRecv(1, sbuf, len, rbuf, 64, rlen, IntPtr.Zero))
+            Marshal.FreeCoTaskMem(sbuf)
+            Marshal.FreeCoTaskMem(rbuf)
+            Assert.True(Rig.WaitFor(Function() rig.Log.Contains("[S] S1F14") AndAlso rig.Message("[S] S1F14").EndsWith(" : <L 2 <B[1] = 1> <L 0> >")))
         End Using
     End Sub
 
