@@ -43,7 +43,11 @@ namespace PrinoRix.Tests
 
         public T Field<T>(string name) => (T)typeof(formMain).GetField(name, Members).GetValue(Form);
 
-        public string Log => Field<TextBox>("txtLog").Text;
+        /// <summary>The log's text, read under the lock that the form writes it under.</summary>
+        public string Log
+        {
+            get { lock (formMain.syncObjectLog) return Field<TextBox>("txtLog").Text; }
+        }
 
         public int Channel { set { Field<ComboBox>("cbChanel").SelectedIndex = value - 1; } }
 

@@ -43,9 +43,12 @@ Public NotInheritable Class Rig
         Return DirectCast(GetType(formMain).GetField(name, Members).GetValue(Form), T)
     End Function
 
+    ''' <summary>The log's text, read under the lock that the form writes it under.</summary>
     Public ReadOnly Property Log As String
         Get
-            Return Field(Of TextBox)("txtLog").Text
+            SyncLock formMain.syncObjectLog
+                Return Field(Of TextBox)("txtLog").Text
+            End SyncLock
         End Get
     End Property
 
