@@ -773,9 +773,11 @@ End Sub
 
 
 Private Sub formMain_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
-	' A disabled Start button means the driver was started, so Terminate runs only in that case.
+	' A disabled Start button means the driver was started, so Terminate runs only in that case:
+	' through the Terminate button's handler, which also stops the sender and the poll threads that
+	' would otherwise keep the process running.
 	If btnStart.Enabled = False Then
-		Prilavel.Shdvr.Terminate()
+		btnTerminate_Click(sender, e)
 	End If
 End Sub
 

@@ -140,8 +140,9 @@ namespace PrinoRix.Tests
                 Assert.Equal(0, Shdvr.GetStatus(2));
 
                 rig.StartBehindLicence();
-                Assert.Equal(0, Shdvr.Open(2));
+                rig.OpenBoth();
                 rig.Form.Close();
+                Assert.All(rig.Field<poll_msg[]>("poll_tab"), Assert.Null);
                 Assert.Equal(0, Shdvr.GetStatus(2));
             }
         }

@@ -118,8 +118,9 @@ Public Class JobTests
             Assert.Equal(0, Shdvr.GetStatus(2))
 
             rig.StartBehindLicence()
-            Assert.Equal(0, Shdvr.Open(2))
+            rig.OpenBoth()
             rig.Form.Close()
+            Assert.All(rig.Field(Of formMain.poll_msg())("poll_tab"), Sub(p) Assert.Null(p))
             Assert.Equal(0, Shdvr.GetStatus(2))
         End Using
     End Sub

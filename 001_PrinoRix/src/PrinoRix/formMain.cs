@@ -50,10 +50,11 @@ namespace PrinoRix
     private void formMain_FormClosing(object sender, FormClosingEventArgs e)
     {
       // btnStart is disabled only while the driver is running, so its state is used as the
-      // "started" flag when the form closes. The poll threads are not stopped on this path.
+      // "started" flag when the form closes. The Terminate button's handler also stops the sender
+      // and the poll threads, which would otherwise keep the process running.
       if (btnStart.Enabled == false)
       {
-        Prilavel.Shdvr.Terminate();                 // ドライバ―の終了
+        btnTerminate_Click(sender, e);              // ドライバ―の終了
       }
     }
 
