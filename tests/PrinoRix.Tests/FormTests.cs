@@ -29,15 +29,18 @@ namespace PrinoRix.Tests
         }
 
         [Fact]
-        public void MsgDispOutLog_FromTheTestAndAWorkerThread_LandsInOrder()
+        public void MsgDispOutLog_FromAWorkerThread_ReachesTheLogOnTheWindowsThreadOnly_AfterTheLineBefore()
         {
             using (var rig = new Rig())
             {
+                var writers = new List<Thread>();
+                rig.Field<TextBox>("txtLog").TextChanged += (s, e) => writers.Add(Thread.CurrentThread);
                 msg_disp.OutLog("from the test");
                 var worker = new Thread(() => msg_disp.OutLog("from a worker"));
                 worker.Start();
                 worker.Join();
-                Assert.Equal("from the test\r\nfrom a worker\r\n", rig.Log);
+                Assert.True(Rig.WaitFor(() => rig.Log == "from the test\r\nfrom a worker\r\n"));
+                Assert.Equal(new[] { Thread.CurrentThread }, writers.Distinct());
             }
         }
 

@@ -40,12 +40,12 @@ namespace PrinoRix.Tests
                 Assert.NotNull(rig.Field<poll_msg[]>("poll_tab")[2]);
                 rig.Click("btnStatus");
                 Assert.EndsWith(" * CH-1 status = 3\r\n    HSMS selected\r\n", rig.Log);
-                Assert.True(Rig.WaitFor(() => rig.Field<Button>("btnChStatus").BackColor == Color.Lime, pump: true));
+                Assert.True(Rig.WaitFor(() => rig.Field<Button>("btnChStatus").BackColor == Color.Lime));
 
                 rig.Channel = 3;
                 rig.Click("btnStatus");
                 Assert.EndsWith(" * CH-3 status = 0\r\n    HSMS not selected\r\n", rig.Log);
-                Assert.True(Rig.WaitFor(() => rig.Field<Button>("btnChStatus").BackColor == Color.Black, pump: true));
+                Assert.True(Rig.WaitFor(() => rig.Field<Button>("btnChStatus").BackColor == Color.Black));
 
                 rig.Channel = 5;
                 rig.Click("btnOpen");
@@ -104,7 +104,11 @@ namespace PrinoRix.Tests
                 Assert.True(rig.Field<Button>("btnS6F11Cont").Enabled);
                 var sent = rig.Messages().Where(m => m[0].StartsWith("[S] S6F11 W=1")).ToList();
                 foreach (var m in sent)
-                    rig.Message("[R] S6F12 W=0 " + Regex.Match(m[0], "sybt=\\w{8}").Value);
+                {
+                    string reply = "[R] S6F12 W=0 " + Regex.Match(m[0], "sybt=\\w{8}").Value;
+                    Assert.True(Rig.WaitFor(() => rig.Log.Contains(reply)));
+                    rig.Message(reply);
+                }
             }
         }
 

@@ -43,11 +43,7 @@ namespace PrinoRix.Tests
 
         public T Field<T>(string name) => (T)typeof(formMain).GetField(name, Members).GetValue(Form);
 
-        /// <summary>The log's text, read under the lock that the form writes it under.</summary>
-        public string Log
-        {
-            get { lock (formMain.syncObjectLog) return Field<TextBox>("txtLog").Text; }
-        }
+        public string Log => Field<TextBox>("txtLog").Text;
 
         public int Channel { set { Field<ComboBox>("cbChanel").SelectedIndex = value - 1; } }
 
@@ -72,17 +68,17 @@ namespace PrinoRix.Tests
         }
 
         /// <summary>
-        /// Waits until cond holds or the time is up; pump runs the form's messages meanwhile (its
-        /// timer), which only a wait without log traffic may do: under Mono, a worker thread that
-        /// scrolls the log while this thread reads X events can wait for ever.
+        /// Waits until cond holds or the time is up, running the form's messages meanwhile as a
+        /// live window does: its timer, and the log text that other threads send it, taken
+        /// between two messages that msg_disp shows, so that the log holds whole messages.
         /// </summary>
-        public static bool WaitFor(Func<bool> cond, int ms = 10000, bool pump = false)
+        public static bool WaitFor(Func<bool> cond, int ms = 10000)
         {
             var clock = Stopwatch.StartNew();
             while (!cond())
             {
                 if (clock.ElapsedMilliseconds > ms) return false;
-                if (pump) Application.DoEvents();
+                lock (msg_disp.syncObjectLog) Application.DoEvents();
                 Thread.Sleep(20);
             }
             return true;
@@ -90,7 +86,7 @@ namespace PrinoRix.Tests
 
         /// <summary>
         /// The messages in the log, each as its header line and its item lines. A handler's
-        /// "-> send" line may land inside a message that a poll thread is showing: it is left out.
+        /// "-> send" line, indented as an item is, is left out.
         /// </summary>
         public List<List<string>> Messages()
         {

@@ -20,13 +20,16 @@ Public Class FormTests
     End Sub
 
     <Fact>
-    Public Sub MsgDispOutLog_FromTheTestAndAWorkerThread_LandsInOrder()
+    Public Sub MsgDispOutLog_FromAWorkerThread_ReachesTheLogOnTheWindowsThreadOnly_AfterTheLineBefore()
         Using rig As New Rig()
+            Dim writers As New List(Of Thread)
+            AddHandler rig.Field(Of TextBox)("txtLog").TextChanged, Sub(s, e) writers.Add(Thread.CurrentThread)
             msg_disp.OutLog("from the test")
             Dim worker As New Thread(Sub() msg_disp.OutLog("from a worker"))
             worker.Start()
             worker.Join()
-            Assert.Equal("from the test" & vbCrLf & "from a worker" & vbCrLf, rig.Log)
+            Assert.True(Rig.WaitFor(Function() rig.Log = "from the test" & vbCrLf & "from a worker" & vbCrLf))
+            Assert.Equal({Thread.CurrentThread}, writers.Distinct())
         End Using
     End Sub
 

@@ -28,12 +28,12 @@ Public Class JobTests
             Assert.NotNull(rig.Field(Of formMain.poll_msg())("poll_tab")(2))
             rig.Click("btnStatus")
             Assert.EndsWith(" * CH-1 status = 3" & vbCrLf & "    HSMS selected" & vbCrLf, rig.Log)
-            Assert.True(Rig.WaitFor(Function() rig.Field(Of Button)("btnChStatus").BackColor = Color.Lime, pump:=True))
+            Assert.True(Rig.WaitFor(Function() rig.Field(Of Button)("btnChStatus").BackColor = Color.Lime))
 
             rig.Channel = 3
             rig.Click("btnStatus")
             Assert.EndsWith(" * CH-3 status = 0" & vbCrLf & "    HSMS not selected" & vbCrLf, rig.Log)
-            Assert.True(Rig.WaitFor(Function() rig.Field(Of Button)("btnChStatus").BackColor = Color.Black, pump:=True))
+            Assert.True(Rig.WaitFor(Function() rig.Field(Of Button)("btnChStatus").BackColor = Color.Black))
 
             rig.Channel = 5
             rig.Click("btnOpen")
@@ -85,7 +85,9 @@ Public Class JobTests
             Assert.False(rig.Field(Of Button)("btnS6F11Stop").Enabled)
             Assert.True(rig.Field(Of Button)("btnS6F11Cont").Enabled)
             For Each m In rig.Messages().Where(Function(x) x(0).StartsWith("[S] S6F11 W=1")).ToList()
-                rig.Message("[R] S6F12 W=0 " & Regex.Match(m(0), "sybt=\w{8}").Value)
+                Dim reply As String = "[R] S6F12 W=0 " & Regex.Match(m(0), "sybt=\w{8}").Value
+                Assert.True(Rig.WaitFor(Function() rig.Log.Contains(reply)))
+                rig.Message(reply)
             Next
         End Using
     End Sub

@@ -43,12 +43,9 @@ Public NotInheritable Class Rig
         Return DirectCast(GetType(formMain).GetField(name, Members).GetValue(Form), T)
     End Function
 
-    ''' <summary>The log's text, read under the lock that the form writes it under.</summary>
     Public ReadOnly Property Log As String
         Get
-            SyncLock formMain.syncObjectLog
-                Return Field(Of TextBox)("txtLog").Text
-            End SyncLock
+            Return Field(Of TextBox)("txtLog").Text
         End Get
     End Property
 
@@ -77,15 +74,17 @@ Public NotInheritable Class Rig
     End Sub
 
     ''' <summary>
-    ''' Waits until cond holds or the time is up; pump runs the form's messages meanwhile (its
-    ''' timer), which only a wait without log traffic may do: under Mono, a worker thread that
-    ''' scrolls the log while this thread reads X events can wait for ever.
+    ''' Waits until cond holds or the time is up, running the form's messages meanwhile as a live
+    ''' window does: its timer, and the log text that other threads send it, taken between two
+    ''' messages that msg_disp shows, so that the log holds whole messages.
     ''' </summary>
-    Public Shared Function WaitFor(ByVal cond As Func(Of Boolean), Optional ByVal ms As Integer = 10000, Optional ByVal pump As Boolean = False) As Boolean
+    Public Shared Function WaitFor(ByVal cond As Func(Of Boolean), Optional ByVal ms As Integer = 10000) As Boolean
         Dim clock As Stopwatch = Stopwatch.StartNew()
         While Not cond()
             If clock.ElapsedMilliseconds > ms Then Return False
-            If pump Then Application.DoEvents()
+            SyncLock msg_disp.syncObjectLog
+                Application.DoEvents()
+            End SyncLock
             Thread.Sleep(20)
         End While
         Return True
@@ -93,7 +92,7 @@ Public NotInheritable Class Rig
 
     ''' <summary>
     ''' The messages in the log, each as its header line and its item lines. A handler's "-> send"
-    ''' line may land inside a message that a poll thread is showing: it is left out.
+    ''' line, indented as an item is, is left out.
     ''' </summary>
     Public Function Messages() As List(Of List(Of String))
         Dim list As New List(Of List(Of String))
