@@ -84,8 +84,8 @@ Public Class send_s6f11
 
 			If rc = 0 Then
 				msg_disp.disp_msg_detail(recvmsg, sat, 2)
-				Threading.Thread.Sleep(1000)
             End If
+			Threading.Thread.Sleep(1000)
 
         End While
 

@@ -89,6 +89,16 @@ Public Class JobTests
                 Assert.True(Rig.WaitFor(Function() rig.Log.Contains(reply)))
                 rig.Message(reply)
             Next
+
+            ' On a channel not open every send fails at once, and still goes about once a second.
+            rig.Click("btnErase")
+            rig.Channel = 3
+            rig.Click("btnS6F11Cont")
+            Rig.WaitFor(Function() False, 3000)
+            rig.Click("btnS6F11Stop")
+            Assert.True(Rig.WaitFor(Function() rig.Messages().Count >= 2))
+            Assert.InRange(rig.Messages().Count, 2, 5)
+            Assert.All(rig.Messages(), Sub(m) Assert.StartsWith("[S] S6F11 W=1", m(0)))
         End Using
     End Sub
 
