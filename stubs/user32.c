@@ -53,16 +53,17 @@ static MonoMethod *find_method(const char *image, const char *name_space, const 
     return found ? mono_class_get_method_from_name(found, name, param_count) : NULL;
 }
 
+/* Found once by find_members, before the first message is handled. */
+static pthread_once_t found_once = PTHREAD_ONCE_INIT;
+static MonoMethod *wnd_proc, *from_handle, *invoke_required, *begin_invoke;
+static uint32_t handler;    /* GC handle of the ThreadStart delegate over handle_queued */
+
 static intptr_t window_procedure(intptr_t hWnd, int msg, intptr_t wParam, intptr_t lParam)
 {
-    static MonoMethod *wnd_proc;
     void *args[4] = { &hWnd, &msg, &wParam, &lParam };
     MonoObject *exc = NULL, *ret;
 
-    if (wnd_proc == NULL) {
-        wnd_proc = find_method("System.Windows.Forms", "System.Windows.Forms", "NativeWindow", "WndProc", 4);
-        if (wnd_proc == NULL) return 0;
-    }
+    if (wnd_proc == NULL) return 0;
     ret = mono_runtime_invoke(wnd_proc, NULL, args, &exc);
     return (ret != NULL && exc == NULL) ? *(intptr_t *)mono_object_unbox(ret) : 0;
 }
@@ -84,10 +85,6 @@ static void handle_queued(void)
     }
 }
 
-static pthread_once_t found_once = PTHREAD_ONCE_INIT;
-static MonoMethod *from_handle, *invoke_required, *begin_invoke;
-static uint32_t handler;    /* GC handle of the ThreadStart delegate over handle_queued */
-
 static void find_members(void)
 {
     MonoMethod *make_delegate = find_method("mscorlib", "System.Runtime.InteropServices", "Marshal", "GetDelegateForFunctionPointer", 2);
@@ -96,6 +93,7 @@ static void find_members(void)
     void *args[2] = { &function, NULL };
     MonoObject *exc = NULL;
 
+    wnd_proc = find_method("System.Windows.Forms", "System.Windows.Forms", "NativeWindow", "WndProc", 4);
     invoke_required = find_method("System.Windows.Forms", "System.Windows.Forms", "Control", "get_InvokeRequired", 0);
     begin_invoke = find_method("System.Windows.Forms", "System.Windows.Forms", "Control", "BeginInvoke", 1);
     from_handle = find_method("System.Windows.Forms", "System.Windows.Forms", "Control", "FromHandle", 1);
