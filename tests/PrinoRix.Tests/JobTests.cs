@@ -3,6 +3,7 @@ using System.Diagnostics;
 using System.Drawing;
 using System.Linq;
 using System.Runtime.InteropServices;
+using System.Text;
 using System.Text.RegularExpressions;
 using System.Windows.Forms;
 using Prilavel;
@@ -28,6 +29,10 @@ namespace PrinoRix.Tests
             rig.Message("[R] " + request + " W=1 sybt=" + sybt);
         }
 
+        /// <summary>The event report that both S6F11 senders build: a data ID, an event ID and two reports.</summary>
+        const string S6F11Tree = @" : <L 3 <U4\[1\] = 1122> <U4\[1\] = 3456> <L 2 <L 2 <U4\[1\] = 1200> <L 2 <A\[16\] = ""CAR0001 *""> <U2\[1\] = 1> > > "
+            + @"<L 2 <U4\[1\] = 1201> <L 2 <A\[16\] = ""RCP001 *""> <A\[16\] = ""PRJ001 *""> > > > >$";
+
         [Fact]
         public void Open_BothEndsGetSelected_StatusAndIndicatorShowIt()
         {
@@ -50,6 +55,14 @@ namespace PrinoRix.Tests
                 rig.Channel = 5;
                 rig.Click("btnOpen");
                 Assert.Contains(" * CH-5 open result=2\r\n", rig.Log);
+
+                // Opening a channel again ends the poll thread it had.
+                rig.Channel = 1;
+                var first = rig.Field<poll_msg[]>("poll_tab")[1];
+                rig.Click("btnOpen");
+                Assert.Contains(" * CH-1 open result=6\r\n", rig.Log);
+                Assert.False(first.t.IsAlive);
+                Assert.NotSame(first, rig.Field<poll_msg[]>("poll_tab")[1]);
             }
         }
 
@@ -82,6 +95,7 @@ namespace PrinoRix.Tests
                 SendsAndIsAnswered(rig, "btnES1F13", "S1F13", "S1F14", "<L 2 <B[1] = 0> <L 0> >");
                 SendsAndIsAnswered(rig, "btnS5F1", "S5F1", "S5F2", "<B[1] = 0>");
                 SendsAndIsAnswered(rig, "btnS6F11", "S6F11", "S6F12", "<B[1] = 0>");
+                Assert.Matches(S6F11Tree, rig.Message("[S] S6F11"));
             }
         }
 
@@ -108,6 +122,7 @@ namespace PrinoRix.Tests
                     string reply = "[R] S6F12 W=0 " + Regex.Match(m[0], "sybt=\\w{8}").Value;
                     Assert.True(Rig.WaitFor(() => rig.Log.Contains(reply)));
                     rig.Message(reply);
+                    Assert.Matches(S6F11Tree, rig.Message(m[0]));
                 }
             }
         }
@@ -136,6 +151,7 @@ namespace PrinoRix.Tests
             {
                 rig.StartBehindLicence();
                 rig.OpenBoth();
+                rig.Click("btnS6F11Cont");
                 rig.Click("btnTerminate");
                 Assert.EndsWith(" * Driver Termination OK\r\n", rig.Log);
                 Assert.All(rig.Field<poll_msg[]>("poll_tab"), Assert.Null);
@@ -144,6 +160,7 @@ namespace PrinoRix.Tests
                 Assert.Equal(0, Shdvr.GetStatus(2));
 
                 rig.StartBehindLicence();
+                Assert.True(rig.Field<Button>("btnS6F11Cont").Enabled);
                 rig.OpenBoth();
                 rig.Form.Close();
                 Assert.All(rig.Field<poll_msg[]>("poll_tab"), Assert.Null);
@@ -159,6 +176,11 @@ namespace PrinoRix.Tests
                 rig.Click("btnStart");
                 rig.Click("btnGetSN");
                 Assert.Matches("\r\n\\*----- 製品情報 -----\r\n.*comm.def, channels 1 2\r\n\r\n$", rig.Log);
+
+                // The overload for a text buffer hands back what the driver wrote.
+                var text = new StringBuilder(256);
+                Shdvr.GetSerialNo(text);
+                Assert.EndsWith("comm.def, channels 1 2", text.ToString());
             }
         }
 

@@ -200,11 +200,11 @@ public static extern int RecvCk(int chno, ref int msize);
 [System.Runtime.InteropServices.DllImport("shdvr3.dll", EntryPoint = "_SECS_GetStatus@4", CharSet = System.Runtime.InteropServices.CharSet.Ansi)]
 public static extern int GetStatus(int chno);
 /// <summary>
-/// The three overloads let the serial number buffer be passed as a string, a pointer or a byte
-/// array.
+/// The three overloads let the serial number buffer be passed as a StringBuilder, a pointer or a
+/// byte array.
 /// </summary>
 [System.Runtime.InteropServices.DllImport("shdvr3.dll", EntryPoint = "_SECS_GetSerialNo@4", CharSet = System.Runtime.InteropServices.CharSet.Ansi)]
-public static extern void GetSerialNo(string snbuff);
+public static extern void GetSerialNo(System.Text.StringBuilder snbuff);
 [System.Runtime.InteropServices.DllImport("shdvr3.dll", EntryPoint = "_SECS_GetSerialNo@4", CharSet = System.Runtime.InteropServices.CharSet.Ansi)]
 public static extern void GetSerialNo(IntPtr snbuff);
 /// <summary>
@@ -323,18 +323,18 @@ public static extern int get_msg_head(ref TMSG_DEF mdef, ref int s, ref int f, r
 /// <summary>
 /// Returns the code and size of the next item and can copy its value to val.
 /// </summary>
-[System.Runtime.InteropServices.DllImport("shdvr3.dll", EntryPoint = "_SECS_get_item_code_size@12", CharSet = System.Runtime.InteropServices.CharSet.Ansi)]
+[System.Runtime.InteropServices.DllImport("shdvr3.dll", EntryPoint = "_SECS_get_item_code_size@16", CharSet = System.Runtime.InteropServices.CharSet.Ansi)]
 public static extern int get_item_code_size(ref TMSG_DEF mdef, ref int item_code, ref int size, IntPtr val);
 /// <summary>
 /// Variants that write the value into a 64-bit integer.
 /// </summary>
-[System.Runtime.InteropServices.DllImport("shdvr3.dll", EntryPoint = "_SECS_get_item_code_size@12", CharSet = System.Runtime.InteropServices.CharSet.Ansi)]
-public static extern int get_item_code_size(ref TMSG_DEF mdef, ref int item_code, int size, ref Int64 val);
+[System.Runtime.InteropServices.DllImport("shdvr3.dll", EntryPoint = "_SECS_get_item_code_size@16", CharSet = System.Runtime.InteropServices.CharSet.Ansi)]
+public static extern int get_item_code_size(ref TMSG_DEF mdef, ref int item_code, ref int size, ref Int64 val);
 /// <summary>
 /// Unsigned 64-bit variant.
 /// </summary>
-[System.Runtime.InteropServices.DllImport("shdvr3.dll", EntryPoint = "_SECS_get_item_code_size@12", CharSet = System.Runtime.InteropServices.CharSet.Ansi)]
-public static extern int get_item_code_size(ref TMSG_DEF mdef, ref int item_code, int size, ref UInt64 val);
+[System.Runtime.InteropServices.DllImport("shdvr3.dll", EntryPoint = "_SECS_get_item_code_size@16", CharSet = System.Runtime.InteropServices.CharSet.Ansi)]
+public static extern int get_item_code_size(ref TMSG_DEF mdef, ref int item_code, ref int size, ref UInt64 val);
 
 /// <summary>
 /// poll_msg passes IntPtr.Zero here and reads only the return value.

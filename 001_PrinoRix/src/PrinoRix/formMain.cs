@@ -73,9 +73,10 @@ namespace PrinoRix
       grbEquip.Enabled      = f;            // 装置サイド送信のグループ
       grbChSelect.Enabled   = f;            // ch 選択のグループ
 
-      // The stop button is always reset, whatever f is, because a continuous send must be started
-      // again explicitly.
+      // The stop button is always reset, whatever f is, and the continuous start button enabled,
+      // because a continuous send must be started again explicitly.
       btnS6F11Stop.Enabled  = false;        // S6F11停止ボタンの設定
+      btnS6F11Cont.Enabled  = true;
     }
 
     /**
@@ -156,7 +157,7 @@ namespace PrinoRix
       int chno = get_chno();
 
       // The poll thread is started whatever the open result is. Opening the same channel twice
-      // replaces poll_tab[chno] without stopping the earlier thread.
+      // stops the earlier thread before it starts the new one.
       ret = Prilavel.Shdvr.Open( chno );
       OutLog(" * CH-" + chno + " open result=" + ret);
 
@@ -499,10 +500,9 @@ namespace PrinoRix
       len = Prilavel.Shdvr.add_msg_item( ref msg_buf, 32,    4, ref byte_x[0] );     // B 4
       byte_x[0]=1; byte_x[1]=0;  byte_x[2]=1;   byte_x[3]=0; 
       len = Prilavel.Shdvr.add_msg_item( ref msg_buf, 36, 4, ref byte_x[0] );     // BOOLEAN 4
-      // char is two bytes in C#, so the one-byte-per-element layout that an I1 item reads is not
-      // what this array holds.
-      char_x[0]=(char)1; char_x[1]=(char)2; char_x[2]=(char)3; char_x[3]=(char)4; 
-      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, 100,   4, ref char_x[0] );    // I1 4
+      // An I1 item takes one byte per element, as the byte array holds them.
+      byte_x[0]=1; byte_x[1]=2; byte_x[2]=3; byte_x[3]=4; 
+      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, 100,   4, ref byte_x[0] );    // I1 4
       byte_x[0]=(byte)4; byte_x[1]=(byte)5; byte_x[2]=(byte)6; byte_x[3]=(byte)7; 
       len = Prilavel.Shdvr.add_msg_item( ref msg_buf, 164,    4, ref byte_x[0] );     // U1 4
 
@@ -649,7 +649,7 @@ namespace PrinoRix
       int rlen = 0;                       // 受信メッセージ長を受け取る領域
 
       len = Prilavel.Shdvr.set_msg_head( ref msg_buf, sbuf, 1024, 6, 11, 1, system_byte );  // メッセージヘッダーの作成
-      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, 0,  6, (IntPtr)0 );     // Item#1
+      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, 0,  3, (IntPtr)0 );     // Item#1
 	  uint DataID = 1122;
       len = Prilavel.Shdvr.add_msg_item( ref msg_buf, 176, 1, ref DataID );  // Item#1.1 DataID
 	  DataID = 3456;
@@ -792,6 +792,7 @@ namespace PrinoRix
     // chno に対応するポーリングタスクを起動する
     void start_poll(int chno)
     {
+      stop_poll(chno);
       poll_tab[chno] = new poll_msg( chno );  
     }
 

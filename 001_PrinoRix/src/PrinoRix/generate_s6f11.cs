@@ -114,7 +114,7 @@ namespace PrinoRix
 
         // ========== S6F11 メッセージを生成し、フラグが0の間送信し続ける ===========
         len = Prilavel.Shdvr.set_msg_head( ref msg_buf, sbuf, 1024, 6, 11, 1, system_byte );  // メッセージヘッダーの作成
-        len = Prilavel.Shdvr.add_msg_item( ref msg_buf, (int)Prilavel.StrFormat.LIST,  6, (IntPtr)0 );  // Item#1
+        len = Prilavel.Shdvr.add_msg_item( ref msg_buf, (int)Prilavel.StrFormat.LIST,  3, (IntPtr)0 );  // Item#1
 	    uint DataID = 1122;
         len = Prilavel.Shdvr.add_msg_item( ref msg_buf, (int)Prilavel.StrFormat.UINT32, 1, ref DataID );  // Item#1.1 DataID
 	    DataID = 3456;

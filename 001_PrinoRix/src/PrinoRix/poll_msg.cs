@@ -57,7 +57,7 @@ namespace PrinoRix
                             // The received message is parsed from its own length, so the header
                             // and items read below come from this message only.
                             Shdvr.get_msg_init(ref recvmsg, msg, msgsocket);
-                            s = Shdvr.get_msg_head(ref recvmsg, ref s, ref f, ref w, sybt);
+                            Shdvr.get_msg_head(ref recvmsg, ref s, ref f, ref w, sybt);
                             // The reply header uses the received stream with function plus one and
                             // the received system bytes, so the host can match the reply to its
                             // request.
@@ -112,8 +112,8 @@ namespace PrinoRix
                                 itemcnt = Shdvr.add_msg_item(ref reply, Shdvr.I_B, 1, ref sbt);
                                 st = Shdvr.Send(chno, rmsg, itemcnt, ref sendlen);
                                 // This item is added after Send has already run, so it is not part
-                                // of the reply that was sent.
-                                itemcnt = Shdvr.add_msg_item(ref reply, Shdvr.I_L, 0, IntPtr.Zero);
+                                // of the reply that was sent, nor of the length that is logged.
+                                Shdvr.add_msg_item(ref reply, Shdvr.I_L, 0, IntPtr.Zero);
                             }
                             else if (s == 2 && f == 41) // S2F41
                             {

@@ -16,6 +16,7 @@ namespace PrinoRix
         public void start(int ch)
         {
             chno = ch;
+            stop_flag = 0;
             t = new Thread(send_thread);
             t.Start();
         }
@@ -43,9 +44,9 @@ namespace PrinoRix
             {
                 // The wait bit is 1, so SendRecv waits for the host's reply; sybt is all zeros.
                 len = Shdvr.set_msg_head(ref smsg, sptr, 1024, 6, 11, 1, sybt);
-                // Lists use code 0x00, the same as I_L; the top-level list has six elements, but
-                // only four are added before it is sent.
-                len = Shdvr.add_msg_item(ref smsg, 0x00, 0x06, IntPtr.Zero);
+                // Lists use code 0x00, the same as I_L; the top-level list has three elements:
+                // the data ID, the event ID and the list of two reports.
+                len = Shdvr.add_msg_item(ref smsg, 0x00, 0x03, IntPtr.Zero);
                     UInt32 ContID = 1122;
                     len = Shdvr.add_msg_item(ref smsg, Shdvr.I_U4, 1, ref ContID);
                     UInt32 CCode = 3456;
