@@ -71,9 +71,10 @@ Private Sub btnControl(ByVal f As Boolean)
 	grbEquip.Enabled = f
 	grbChSelect.Enabled = f
 
-	' The stop button is disabled on every state change. Only starting continuous S6F11 sending
-	' enables it.
+	' The stop button is disabled and the continuous start button enabled on every state change.
+	' Only starting continuous S6F11 sending enables the stop button.
 	btnS6F11Stop.Enabled = False
+	btnS6F11Cont.Enabled = True
 End Sub
 
 '****************************************************
@@ -145,7 +146,7 @@ Private Sub btnOpen_Click(ByVal sender As System.Object, ByVal e As System.Event
     OutLog(" * CH-" & chno.ToString() & " open result=" & ei.ToString())
 
 
-	' The poll thread starts whatever Open returned.
+	' The poll thread starts whatever Open returned, after the one the channel had is stopped.
 	start_poll(chno)
 
 End Sub
@@ -457,8 +458,8 @@ Private Sub btnS8F1_Click(ByVal sender As Object, ByVal e As EventArgs) Handles 
     msglen = Prilavel.Shdvr.add_msg_item(msg, 32, 4, byt1(0))
     byt1(0) = 1 : byt1(1) = 0 : byt1(2) = 1 : byt1(3) = 0
     msglen = Prilavel.Shdvr.add_msg_item(msg, 36, 4, byt1(0))         'Byte2
-    char1(0) = ChrW(1) : char1(1) = ChrW(2) : char1(2) = ChrW(3) : char1(3) = ChrW(4)       'Chars
-    msglen = Prilavel.Shdvr.add_msg_item(msg, 100, 4, char1(0))        'A4
+    byt1(0) = 1 : byt1(1) = 2 : byt1(2) = 3 : byt1(3) = 4       'I1, one byte each
+    msglen = Prilavel.Shdvr.add_msg_item(msg, 100, 4, byt1(0))        'A4
 
     byt1(0) = 4 : byt1(1) = 5 : byt1(2) = 6 : byt1(3) = 7
     msglen = Prilavel.Shdvr.add_msg_item(msg, 164, 4, byt1(0))        '(Boolean)Disp4
@@ -598,7 +599,7 @@ Private Sub btnS6F11_Click(ByVal sender As Object, ByVal e As EventArgs) Handles
 
     rhpl = 0
     mlen = Prilavel.Shdvr.set_msg_head(msg, hp, 1024, 6, 11, 1, a)
-    msglen = Prilavel.Shdvr.add_msg_item(msg, 0, 6, New IntPtr(0))   '; List L06
+    msglen = Prilavel.Shdvr.add_msg_item(msg, 0, 3, New IntPtr(0))   '; List L03
     cid = 1122 : msglen = Prilavel.Shdvr.add_msg_item(msg, 176, 1, cid) '; Data id
 	rid = 3456 : msglen = Prilavel.Shdvr.add_msg_item(msg, 176, 1, rid)  '; Report id
 
@@ -637,7 +638,8 @@ Private Sub btnS6F11Cont_Click(ByVal sender As System.Object, ByVal e As System.
 End Sub
 
 Private Sub btnS6F11Stop_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnS6F11Stop.Click
-	s6f11_class.stop()
+	' Close may have stopped the sender already.
+	If (s6f11_class Is Nothing = False) Then s6f11_class.stop()
 	btnS6F11Cont.Enabled = True
 	btnS6F11Stop.Enabled = False
 	s6f11_class = Nothing
@@ -720,6 +722,7 @@ End Sub
 '   Pollリクエスト暫定対応
 
 Private Sub start_poll(ByVal chno As Integer)
+	stop_poll(chno)
 	poll_tab(chno) = New poll_msg(chno)
 End Sub
 
@@ -838,9 +841,9 @@ Public Class poll_msg
 						msg_disp.disp_msg_detail(r_buf, r_len, 2)
 
 						Prilavel.Shdvr.get_msg_init(r_msg, r_buf, r_len)
-						' The value returned here and In_head_len together form the dispatch key
-						' below. in_dev is passed on into the reply header.
-						r_head_len = Prilavel.Shdvr.get_msg_head(r_msg, r_head_len, In_head_len, in_bit, in_dev)
+						' The stream in r_head_len and the function in In_head_len together form the
+						' dispatch key below. in_dev is passed on into the reply header.
+						Prilavel.Shdvr.get_msg_head(r_msg, r_head_len, In_head_len, in_bit, in_dev)
 						' The reply header takes the request's stream and in_dev, with function
 						' set to the request's function plus one. It is built before dispatch, so
 						' each case only appends items. It is sized with r_bufs, which matches
@@ -884,7 +887,7 @@ Public Class poll_msg
 								li = 0
 								s_hl = Prilavel.Shdvr.add_msg_item(s_msg, 32, 1, li)
 								r = Prilavel.Shdvr.Send(chno, s_buf, s_hl, s_len)
-								s_hl = Prilavel.Shdvr.add_msg_item(s_msg, 0, 0, New IntPtr(0))
+								Prilavel.Shdvr.add_msg_item(s_msg, 0, 0, New IntPtr(0))
 
 							Case &H229      'S2F41
 								li = 0
@@ -922,6 +925,9 @@ Public Class poll_msg
 				Thread.Sleep(10)
 			End While
 		Catch ex As ThreadAbortException
+		Finally
+			FreeCoTaskMem(r_buf)
+			FreeCoTaskMem(s_buf)
 		End Try
 	End Sub
 

@@ -266,7 +266,7 @@ Public Class msg_disp
 	Public Shared Sub disp_A(ByRef mdef As Shdvr.TMSG_DEF, ByVal level As Integer)
         Dim n As Integer
         Dim str As String
-        Dim p As IntPtr = Marshal.AllocCoTaskMem(1024)
+        Dim p As IntPtr = Marshal.AllocCoTaskMem(1024 + 1)
 
 
         n = Shdvr.get_data_item(mdef, &H40, 1024, p)
@@ -293,7 +293,7 @@ Public Class msg_disp
 
 		Dim n As Integer
 		Dim str As String
-		Dim p As IntPtr = Marshal.AllocCoTaskMem(1024)
+		Dim p As IntPtr = Marshal.AllocCoTaskMem(1024 + 1)
 
 
 		n = Shdvr.get_data_item(mdef, &H44, 1024, p)

@@ -11,6 +11,7 @@ Public Class send_s6f11
     Public Sub start(ByVal ch As Integer)
 
         chno = ch
+        stop_flag = 0
         t = New Threading.Thread(AddressOf send_thread)
         t.Start()
 
@@ -42,7 +43,7 @@ Public Class send_s6f11
 
 
 			len = Shdvr.set_msg_head(msgb, sendmsg, 1024, 6, 11, 1, sybt)
-			len = Shdvr.add_msg_item(msgb, 0, 6, IntPtr.Zero)
+			len = Shdvr.add_msg_item(msgb, 0, 3, IntPtr.Zero)
 			ui4 = 1122
 			len = Shdvr.add_msg_item(msgb, &HB0, 1, ui4)
 

@@ -54,9 +54,9 @@ Public Class FormTests
             rig.StartBehindLicence()
             rig.Click("btnS8F1")
             Assert.Contains(vbCrLf & "          -> send ei=2" & vbCrLf, rig.Log)
-            ' The I1 values after the first and the cut A and J texts are left unasserted.
+            ' The cut A and J texts are left unasserted.
             Assert.Matches("^\[S\] S8F1 W=1 sybt=00000000  length=\d+ : <L 6 <L 2 <A\[32\] = "".*""> <J\[32\] = "".*""> > " _
-                & "<L 4 <B\[4\] = 1,2,3,4> <BOOL\[4\] = 1,0,1,0> <I1\[4\] = 1,\d+,\d+,\d+> <U1\[4\] = 4,5,6,7> > " _
+                & "<L 4 <B\[4\] = 1,2,3,4> <BOOL\[4\] = 1,0,1,0> <I1\[4\] = 1,2,3,4> <U1\[4\] = 4,5,6,7> > " _
                 & "<L 2 <I2\[4\] = 1,2,3,4> <U2\[4\] = 4,5,6,7> > <L 2 <I4\[4\] = 1,2,3,4> <U4\[4\] = 4,5,6,7> > " _
                 & "<L 2 <I8\[4\] = 1,2,3,4> <U8\[4\] = 4,5,6,7> > <L 2 <F4\[4\] = 1.1,2.2,3.3,4.4> <F8\[4\] = 4.4,5.5,6.6,7.7> > >$",
                 rig.Message("[S] S8F1"))

@@ -18,6 +18,10 @@ Public Class JobTests
         rig.Message("[R] " & request & " W=1 sybt=" & sybt)
     End Sub
 
+    ''' <summary>The event report that both S6F11 senders build: a data ID, an event ID and two reports.</summary>
+    Const S6F11Tree As String = " : <L 3 <U4\[1\] = 1122> <U4\[1\] = 3456> <L 2 <L 2 <U4\[1\] = 1200> <L 2 <A\[16\] = ""CAR0001 *""> <U2\[1\] = 1> > > " _
+        & "<L 2 <U4\[1\] = 1201> <L 2 <A\[16\] = ""RCP001 *""> <A\[16\] = ""PRJ001 *""> > > > >$"
+
     <Fact>
     Public Sub Open_BothEndsGetSelected_StatusAndIndicatorShowIt()
         Using rig As New Rig()
@@ -38,6 +42,14 @@ Public Class JobTests
             rig.Channel = 5
             rig.Click("btnOpen")
             Assert.Contains(" * CH-5 open result=2" & vbCrLf, rig.Log)
+
+            ' Opening a channel again ends the poll thread it had.
+            rig.Channel = 1
+            Dim first As formMain.poll_msg = rig.Field(Of formMain.poll_msg())("poll_tab")(1)
+            rig.Click("btnOpen")
+            Assert.Contains(" * CH-1 open result=6" & vbCrLf, rig.Log)
+            Assert.False(first.t.IsAlive)
+            Assert.NotSame(first, rig.Field(Of formMain.poll_msg())("poll_tab")(1))
         End Using
     End Sub
 
@@ -66,6 +78,7 @@ Public Class JobTests
             SendsAndIsAnswered(rig, "btnES1F13", "S1F13", "S1F14", "<L 2 <B[1] = 0> <L 0> >")
             SendsAndIsAnswered(rig, "btnS5F1", "S5F1", "S5F2", "<B[1] = 0>")
             SendsAndIsAnswered(rig, "btnS6F11", "S6F11", "S6F12", "<B[1] = 0>")
+            Assert.Matches(S6F11Tree, rig.Message("[S] S6F11"))
         End Using
     End Sub
 
@@ -88,6 +101,7 @@ Public Class JobTests
                 Dim reply As String = "[R] S6F12 W=0 " & Regex.Match(m(0), "sybt=\w{8}").Value
                 Assert.True(Rig.WaitFor(Function() rig.Log.Contains(reply)))
                 rig.Message(reply)
+                Assert.Matches(S6F11Tree, rig.Message(m(0)))
             Next
 
             ' On a channel not open every send fails at once, and still goes about once a second.
@@ -112,6 +126,8 @@ Public Class JobTests
             Assert.Contains(" * CH-1 close result=0" & vbCrLf, rig.Log)
             Assert.Null(rig.Field(Of formMain.poll_msg())("poll_tab")(1))
             Assert.Null(rig.Field(Of send_s6f11)("s6f11_class"))
+            rig.Click("btnS6F11Stop")
+            Assert.True(rig.Field(Of Button)("btnS6F11Cont").Enabled)
             Assert.Equal(0, Shdvr.GetStatus(1))
             Assert.True(Rig.WaitFor(Function() Shdvr.GetStatus(2) <> 3))
         End Using
@@ -122,6 +138,7 @@ Public Class JobTests
         Using rig As New Rig()
             rig.StartBehindLicence()
             rig.OpenBoth()
+            rig.Click("btnS6F11Cont")
             rig.Click("btnTerminate")
             Assert.EndsWith(" * Driver Termination OK" & vbCrLf, rig.Log)
             Assert.All(rig.Field(Of formMain.poll_msg())("poll_tab"), Sub(p) Assert.Null(p))
@@ -130,6 +147,7 @@ Public Class JobTests
             Assert.Equal(0, Shdvr.GetStatus(2))
 
             rig.StartBehindLicence()
+            Assert.True(rig.Field(Of Button)("btnS6F11Cont").Enabled)
             rig.OpenBoth()
             rig.Form.Close()
             Assert.All(rig.Field(Of formMain.poll_msg())("poll_tab"), Sub(p) Assert.Null(p))
