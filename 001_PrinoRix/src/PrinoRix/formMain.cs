@@ -211,10 +211,10 @@ namespace PrinoRix
       // The size passed to set_msg_head must equal the allocation above. Every handler here
       // follows this pairing.
       len = Prilavel.Shdvr.set_msg_head( ref msg_buf, sbuf, 64, 1, 13, 1, system_byte ); // メッセージヘッダーの作成
-      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, 0, 0, (IntPtr)0 );    // L
+      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, Prilavel.Shdvr.I_L, 0, IntPtr.Zero );    // L
 
       int chno = get_chno();
-      int ret = Prilavel.Shdvr.SendRecv( chno, msg_buf.text, len, rbuf, 64, ref rlen, (IntPtr)0);  // 送受信実行
+      int ret = Prilavel.Shdvr.SendRecv( chno, msg_buf.text, len, rbuf, 64, ref rlen, IntPtr.Zero);  // 送受信実行
 
       // 送信結果を表示する
       msg_disp.disp_msg_detail( sbuf, len, 1 );
@@ -251,7 +251,7 @@ namespace PrinoRix
       len = Prilavel.Shdvr.set_msg_head( ref msg_buf, sbuf, 32, 1, 15, 1, system_byte ); // メッセージヘッダーの作成
 
       int chno = get_chno();
-      int ret = Prilavel.Shdvr.SendRecv( chno, msg_buf.text, len, rbuf, 32, ref rlen, (IntPtr)0);  // 送受信実行
+      int ret = Prilavel.Shdvr.SendRecv( chno, msg_buf.text, len, rbuf, 32, ref rlen, IntPtr.Zero);  // 送受信実行
 
       // 送信結果を表示する
       msg_disp.disp_msg_detail( sbuf, len, 1 );
@@ -287,7 +287,7 @@ namespace PrinoRix
       len = Prilavel.Shdvr.set_msg_head( ref msg_buf, sbuf, 32, 1, 17, 1, system_byte ); // メッセージヘッダーの作成
 
       int chno = get_chno();
-      int ret = Prilavel.Shdvr.SendRecv( chno, msg_buf.text, len, rbuf, 32, ref rlen, (IntPtr)0);  // 送受信実行
+      int ret = Prilavel.Shdvr.SendRecv( chno, msg_buf.text, len, rbuf, 32, ref rlen, IntPtr.Zero);  // 送受信実行
 
       // 送信結果を表示する
       msg_disp.disp_msg_detail( sbuf, len, 1 );
@@ -312,7 +312,7 @@ namespace PrinoRix
       DateTime dt = DateTime.Now;
       // Milliseconds are cut to hundredths. For example, 987 ms becomes "98", giving a
       // 16-character time that matches the item size of 16.
-      string msec =  ((int)(dt.Millisecond / 10)).ToString("d2");          // 1/100秒を2桁で表す
+      string msec =  (dt.Millisecond / 10).ToString("d2");          // 1/100秒を2桁で表す
 
       // The hundredths digits are added into the format string itself. That works only because
       // they are plain digits, which DateTime.ToString copies as they are.
@@ -331,10 +331,10 @@ namespace PrinoRix
       int rlen = 0;                       // 受信メッセージ長を受け取る領域
 
       len = Prilavel.Shdvr.set_msg_head( ref msg_buf, sbuf, 32, 2, 31, 1, system_byte );  // メッセージヘッダーの作成
-      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, 64, 16, strdate );                 // Item#1
+      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, Prilavel.Shdvr.I_A, 16, strdate );                 // Item#1
 
       int chno = get_chno();
-      int ret = Prilavel.Shdvr.SendRecv( chno, msg_buf.text, len, rbuf, 32, ref rlen, (IntPtr)0);  // 送受信実行
+      int ret = Prilavel.Shdvr.SendRecv( chno, msg_buf.text, len, rbuf, 32, ref rlen, IntPtr.Zero);  // 送受信実行
 
       // 送信結果を表示する
       msg_disp.disp_msg_detail( sbuf, len, 1 );
@@ -370,22 +370,22 @@ namespace PrinoRix
       len = Prilavel.Shdvr.set_msg_head( ref msg_buf, sbuf, 1024, 3, 17, 1, system_byte ); // メッセージヘッダーの作成
       // This list declares 6 items, and Item#1.6 is an empty list (count 0) that fills the sixth
       // slot.
-      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, 0,  6, (IntPtr)0 );    // Item#1
+      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, Prilavel.Shdvr.I_L,  6, IntPtr.Zero );    // Item#1
 	    uint i4dat = 1122;
-      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, 176,  1,  ref i4dat );    // Item#1.1
+      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, Prilavel.Shdvr.I_U4,  1,  ref i4dat );    // Item#1.1
 	    string sdat = "ProceedWithCarrier";
-      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, 64, 30, sdat);        // Item#1.2
+      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, Prilavel.Shdvr.I_A, 30, sdat);        // Item#1.2
 	    sdat = "CAR0001";
-      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, 64, 16, sdat);        // Item#1.3
+      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, Prilavel.Shdvr.I_A, 16, sdat);        // Item#1.3
 	    ushort u2dat = 1;
-      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, 168,  1,  ref u2dat );              // Item#1.4 CarrierSt
+      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, Prilavel.Shdvr.I_U2,  1,  ref u2dat );              // Item#1.4 CarrierSt
       i4dat = 1;
-      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, 176,  1,  ref i4dat );    // Item#1.5
-      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, 0,  0, (IntPtr)0 );    // Item#1.6
+      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, Prilavel.Shdvr.I_U4,  1,  ref i4dat );    // Item#1.5
+      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, Prilavel.Shdvr.I_L,  0, IntPtr.Zero );    // Item#1.6
 
       int chno = get_chno();
       // The receive size is 32 although 1024 was allocated, so longer replies do not fit.
-      int ret = Prilavel.Shdvr.SendRecv( chno, msg_buf.text, len, rbuf, 32, ref rlen, (IntPtr)0);  // 送受信実行
+      int ret = Prilavel.Shdvr.SendRecv( chno, msg_buf.text, len, rbuf, 32, ref rlen, IntPtr.Zero);  // 送受信実行
 
       // 送信結果を表示する
       msg_disp.disp_msg_detail( sbuf, len, 1 );
@@ -421,21 +421,21 @@ namespace PrinoRix
       int rlen = 0;                       // 受信メッセージ長を受け取る領域
 
       len = Prilavel.Shdvr.set_msg_head(ref msg_buf, sbuf, 1024, 2, 41, 1, system_byte); // メッセージヘッダーの作成
-      len = Prilavel.Shdvr.add_msg_item(ref msg_buf, 0, 2, (IntPtr)0);     // Item#1
+      len = Prilavel.Shdvr.add_msg_item(ref msg_buf, Prilavel.Shdvr.I_L, 2, IntPtr.Zero);     // Item#1
       ushort u2dat;
       string sdat = "PP-select";
-      len = Prilavel.Shdvr.add_msg_item(ref msg_buf, 64, 16, sdat);        // Item#1.1
-      len = Prilavel.Shdvr.add_msg_item(ref msg_buf, 0, 2, (IntPtr)0);             // Item#1.2
-      len = Prilavel.Shdvr.add_msg_item(ref msg_buf, 0, 2, (IntPtr)0);             // Item#1.2.1
-      len = Prilavel.Shdvr.add_msg_item(ref msg_buf, 64, 16, "CarrierID");        // Item#1.2.1.1
+      len = Prilavel.Shdvr.add_msg_item(ref msg_buf, Prilavel.Shdvr.I_A, 16, sdat);        // Item#1.1
+      len = Prilavel.Shdvr.add_msg_item(ref msg_buf, Prilavel.Shdvr.I_L, 2, IntPtr.Zero);             // Item#1.2
+      len = Prilavel.Shdvr.add_msg_item(ref msg_buf, Prilavel.Shdvr.I_L, 2, IntPtr.Zero);             // Item#1.2.1
+      len = Prilavel.Shdvr.add_msg_item(ref msg_buf, Prilavel.Shdvr.I_A, 16, "CarrierID");        // Item#1.2.1.1
       sdat = "CAR0001";
-      len = Prilavel.Shdvr.add_msg_item(ref msg_buf, 64, 16, sdat);        // Item#1.2.1.2
-      len = Prilavel.Shdvr.add_msg_item(ref msg_buf, 0, 2, (IntPtr)0);             // Item#1.2.2
-      len = Prilavel.Shdvr.add_msg_item(ref msg_buf, 64, 16, "PORTID");        // Item#1.2.2.1
+      len = Prilavel.Shdvr.add_msg_item(ref msg_buf, Prilavel.Shdvr.I_A, 16, sdat);        // Item#1.2.1.2
+      len = Prilavel.Shdvr.add_msg_item(ref msg_buf, Prilavel.Shdvr.I_L, 2, IntPtr.Zero);             // Item#1.2.2
+      len = Prilavel.Shdvr.add_msg_item(ref msg_buf, Prilavel.Shdvr.I_A, 16, "PORTID");        // Item#1.2.2.1
       u2dat = 2;
-      len = Prilavel.Shdvr.add_msg_item(ref msg_buf, 168, 1, ref u2dat);  // Item#1.2.2.2
+      len = Prilavel.Shdvr.add_msg_item(ref msg_buf, Prilavel.Shdvr.I_U2, 1, ref u2dat);  // Item#1.2.2.2
       int chno = get_chno();
-      int ret = Prilavel.Shdvr.SendRecv(chno, msg_buf.text, len, rbuf, 1024, ref rlen, (IntPtr)0);  // 送受信実行
+      int ret = Prilavel.Shdvr.SendRecv(chno, msg_buf.text, len, rbuf, 1024, ref rlen, IntPtr.Zero);  // 送受信実行
 
       // 送信結果を表示する
       msg_disp.disp_msg_detail(sbuf, len, 1);
@@ -469,7 +469,6 @@ namespace PrinoRix
       int rlen = 0;                       // 受信メッセージ長を受け取る領域
 
       string strdat;                     // 作業領域
-      char[]  char_x = new char[64];
       byte[]  byte_x = new byte[64];
       short[]  s2_x = new short[16];
       ushort[]  u2_x = new ushort[16];
@@ -479,57 +478,56 @@ namespace PrinoRix
       ulong[]  u8_x = new ulong[16];
       float[]  f_x = new float[16];
       double[]  d_x = new double[16];
-      bool[]  b_x = new bool[16];
 
 
       len = Prilavel.Shdvr.set_msg_head( ref msg_buf, sbuf, 1024, 8, 1, 1, system_byte ); // メッセージヘッダーの作成
-      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, 0,  6, (IntPtr)0 );      // Item#1
+      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, Prilavel.Shdvr.I_L,  6, IntPtr.Zero );      // Item#1
 
-      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, 0,  2, (IntPtr)0 );      // Item#1.1
+      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, Prilavel.Shdvr.I_L,  2, IntPtr.Zero );      // Item#1.1
       // The item size is in bytes, not characters. With a double-byte ANSI code page, 16
       // full-width characters make 32 bytes.
       strdat = "これは全Formatのテストです。";          // 32byte（全角16文字）を入力する
-      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, 64, 32, strdat);  // A 32b
+      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, Prilavel.Shdvr.I_A, 32, strdat);  // A 32b
       strdat = "これはformat I_Jのテストです。";         // 32byte（全角16文字）を入力する
-      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, 68,  32, strdat);  // J 32b
+      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, Prilavel.Shdvr.I_J,  32, strdat);  // J 32b
 
       // Each list count must match the number of items that follow it. This list holds the four
       // items B, BOOLEAN, I1 and U1.
-      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, 0,  4, (IntPtr)0 );      // Item#1.2
+      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, Prilavel.Shdvr.I_L,  4, IntPtr.Zero );      // Item#1.2
       byte_x[0]=1; byte_x[1]=2; byte_x[2]=3; byte_x[3]=4; 
-      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, 32,    4, ref byte_x[0] );     // B 4
+      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, Prilavel.Shdvr.I_B,    4, ref byte_x[0] );     // B 4
       byte_x[0]=1; byte_x[1]=0;  byte_x[2]=1;   byte_x[3]=0; 
-      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, 36, 4, ref byte_x[0] );     // BOOLEAN 4
+      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, Prilavel.Shdvr.I_BOOL, 4, ref byte_x[0] );     // BOOLEAN 4
       // An I1 item takes one byte per element, as the byte array holds them.
       byte_x[0]=1; byte_x[1]=2; byte_x[2]=3; byte_x[3]=4; 
-      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, 100,   4, ref byte_x[0] );    // I1 4
-      byte_x[0]=(byte)4; byte_x[1]=(byte)5; byte_x[2]=(byte)6; byte_x[3]=(byte)7; 
-      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, 164,    4, ref byte_x[0] );     // U1 4
+      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, Prilavel.Shdvr.I_I1,   4, ref byte_x[0] );    // I1 4
+      byte_x[0]=4; byte_x[1]=5; byte_x[2]=6; byte_x[3]=7; 
+      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, Prilavel.Shdvr.I_U1,    4, ref byte_x[0] );     // U1 4
 
-      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, 0,  2, (IntPtr)0);     // Item#1.3
+      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, Prilavel.Shdvr.I_L,  2, IntPtr.Zero);     // Item#1.3
       s2_x[0] = 1; s2_x[1]=2; s2_x[2]=3; s2_x[3]=4; 
-      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, 104,  4,  ref s2_x[0]);
-      u2_x[0] = (ushort)4; u2_x[1]=(ushort)5; u2_x[2]=(ushort)6; u2_x[3]=(ushort)7; 
-      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, 168, 4, ref u2_x[0]);    // U
-      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, 0,  2, (IntPtr)0);      // Item#1.4
+      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, Prilavel.Shdvr.I_I2,  4,  ref s2_x[0]);
+      u2_x[0] = 4; u2_x[1]=5; u2_x[2]=6; u2_x[3]=7; 
+      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, Prilavel.Shdvr.I_U2, 4, ref u2_x[0]);    // U
+      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, Prilavel.Shdvr.I_L,  2, IntPtr.Zero);      // Item#1.4
       i4_x[0] = 1; i4_x[1]=2; i4_x[2]=3; i4_x[3]=4; 
-      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, 112,  4, ref i4_x[0] );
+      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, Prilavel.Shdvr.I_I4,  4, ref i4_x[0] );
       u4_x[0] = 4; u4_x[1]=5; u4_x[2]=6; u4_x[3]=7; 
-      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, 176, 4, ref u4_x[0] );
-      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, 0,  2, (IntPtr)0 );     // Item#1.5
+      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, Prilavel.Shdvr.I_U4, 4, ref u4_x[0] );
+      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, Prilavel.Shdvr.I_L,  2, IntPtr.Zero );     // Item#1.5
       i8_x[0] = 1; i8_x[1]=2; i8_x[2]=3; i8_x[3]=4; 
-      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, 96,  4, ref i8_x[0] );
+      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, Prilavel.Shdvr.I_I8,  4, ref i8_x[0] );
       u8_x[0] = 4; u8_x[1]=5; u8_x[2]=6; u8_x[3]=7; 
-      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, 160, 4, ref u8_x[0] );
+      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, Prilavel.Shdvr.I_U8, 4, ref u8_x[0] );
       // f_x and d_x are the last two items, which completes the 6 entries declared for Item#1.
-      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, 0,  2, (IntPtr)0 );    // Item#1.6
+      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, Prilavel.Shdvr.I_L,  2, IntPtr.Zero );    // Item#1.6
       f_x[0] = (float)1.1; f_x[1]=(float)2.2; f_x[2]=(float)3.3; f_x[3]=(float)4.4; 
-      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, 144, 4, ref f_x[0] );
+      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, Prilavel.Shdvr.I_F, 4, ref f_x[0] );
       d_x[0] = 4.4; d_x[1]=5.5; d_x[2]=6.6; d_x[3]=7.7; 
-      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, 128, 4, ref d_x[0]);
+      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, Prilavel.Shdvr.I_D, 4, ref d_x[0]);
 
       int chno = get_chno();
-      int ret = Prilavel.Shdvr.SendRecv( chno, msg_buf.text, len, rbuf, 1024, ref rlen, (IntPtr)0);  // 送受信実行
+      int ret = Prilavel.Shdvr.SendRecv( chno, msg_buf.text, len, rbuf, 1024, ref rlen, IntPtr.Zero);  // 送受信実行
 
       // 送信結果を表示する
       msg_disp.disp_msg_detail( sbuf, len, 1 );
@@ -564,14 +562,14 @@ namespace PrinoRix
       int rlen = 0;                       // 受信メッセージ長を受け取る領域
 
       len = Prilavel.Shdvr.set_msg_head( ref msg_buf, sbuf, 64, 1, 13 , 1, system_byte ); // メッセージヘッダーの作成
-      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, 0,  2, (IntPtr)0 );        // Item#1
+      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, Prilavel.Shdvr.I_L,  2, IntPtr.Zero );        // Item#1
 	  string sdat = "EQ1000";
-      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, 64, 6, sdat  );    // Item#1.1
+      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, Prilavel.Shdvr.I_A, 6, sdat  );    // Item#1.1
 	  sdat = "REV-10";
-      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, 64, 6,  sdat  );    // Item#1.2
+      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, Prilavel.Shdvr.I_A, 6,  sdat  );    // Item#1.2
 
       int chno = get_chno();
-      int ret = Prilavel.Shdvr.SendRecv( chno, msg_buf.text, len, rbuf, 64, ref rlen, (IntPtr)0);  // 送受信実行
+      int ret = Prilavel.Shdvr.SendRecv( chno, msg_buf.text, len, rbuf, 64, ref rlen, IntPtr.Zero);  // 送受信実行
 
       // 送信結果を表示する
       msg_disp.disp_msg_detail( sbuf, len, 1 );
@@ -605,18 +603,18 @@ namespace PrinoRix
       int rlen = 0;                       // 受信メッセージ長を受け取る領域
 
       len = Prilavel.Shdvr.set_msg_head( ref msg_buf, sbuf, 64, 5, 1, 1, system_byte );      // メッセージヘッダーの作成
-      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, 0,  3, (IntPtr)0 );        // Item#1
+      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, Prilavel.Shdvr.I_L,  3, IntPtr.Zero );        // Item#1
 
       byte u1dat = 146;
-      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, 32,   1, ref u1dat );    // Item#1.1
+      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, Prilavel.Shdvr.I_B,   1, ref u1dat );    // Item#1.1
       uint i4dat = 1234;
-      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, 176, 1, ref i4dat );    // Item#1.2
+      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, Prilavel.Shdvr.I_U4, 1, ref i4dat );    // Item#1.2
       // The string is exactly 40 characters, matching the declared item size of 40.
       string sdat = "ALARM-1234123456789012345678901234567890";
-      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, 64, 40, sdat);    // Item#1.3 (40byte)
+      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, Prilavel.Shdvr.I_A, 40, sdat);    // Item#1.3 (40byte)
 
       int chno = get_chno();
-      int ret = Prilavel.Shdvr.SendRecv( chno, msg_buf.text, len, rbuf, 64, ref rlen, (IntPtr)0);  // 送受信実行
+      int ret = Prilavel.Shdvr.SendRecv( chno, msg_buf.text, len, rbuf, 64, ref rlen, IntPtr.Zero);  // 送受信実行
 
       // 送信結果を表示する
       msg_disp.disp_msg_detail( sbuf, len, 1 );
@@ -649,32 +647,32 @@ namespace PrinoRix
       int rlen = 0;                       // 受信メッセージ長を受け取る領域
 
       len = Prilavel.Shdvr.set_msg_head( ref msg_buf, sbuf, 1024, 6, 11, 1, system_byte );  // メッセージヘッダーの作成
-      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, 0,  3, (IntPtr)0 );     // Item#1
+      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, Prilavel.Shdvr.I_L,  3, IntPtr.Zero );     // Item#1
 	  uint DataID = 1122;
-      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, 176, 1, ref DataID );  // Item#1.1 DataID
+      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, Prilavel.Shdvr.I_U4, 1, ref DataID );  // Item#1.1 DataID
 	  DataID = 3456;
-      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, 176, 1, ref DataID );  // Item#1.2 CEID
-	  len = Prilavel.Shdvr.add_msg_item( ref msg_buf, 0,  2, (IntPtr)0 );        // Item#1.3
-	  len = Prilavel.Shdvr.add_msg_item( ref msg_buf, 0,  2, (IntPtr)0 );        // Item#1.3.1
+      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, Prilavel.Shdvr.I_U4, 1, ref DataID );  // Item#1.2 CEID
+	  len = Prilavel.Shdvr.add_msg_item( ref msg_buf, Prilavel.Shdvr.I_L,  2, IntPtr.Zero );        // Item#1.3
+	  len = Prilavel.Shdvr.add_msg_item( ref msg_buf, Prilavel.Shdvr.I_L,  2, IntPtr.Zero );        // Item#1.3.1
 	  DataID = 1200;
-      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, 176, 1, ref DataID );  // Item#1.3.1.1 StatusID
-	  len = Prilavel.Shdvr.add_msg_item( ref msg_buf, 0,  2, (IntPtr)0 );        // Item#1.3.2
+      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, Prilavel.Shdvr.I_U4, 1, ref DataID );  // Item#1.3.1.1 StatusID
+	  len = Prilavel.Shdvr.add_msg_item( ref msg_buf, Prilavel.Shdvr.I_L,  2, IntPtr.Zero );        // Item#1.3.2
       string strdat = "CAR0001";
-      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, 64, 16, strdat );           // Item#1.3.2.1 CarrierID
+      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, Prilavel.Shdvr.I_A, 16, strdat );           // Item#1.3.2.1 CarrierID
       ushort u2d = 1;
-      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, 168, 1, ref u2d );               // Item#1.3.2.2 CarrierSt
-	  len = Prilavel.Shdvr.add_msg_item( ref msg_buf, 0,  2, (IntPtr)0 );        // Item#1.4
+      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, Prilavel.Shdvr.I_U2, 1, ref u2d );               // Item#1.3.2.2 CarrierSt
+	  len = Prilavel.Shdvr.add_msg_item( ref msg_buf, Prilavel.Shdvr.I_L,  2, IntPtr.Zero );        // Item#1.4
 	  DataID = 1201;
-      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, 176, 1, ref DataID );  // Item#1.4.1 CJID
-	  len = Prilavel.Shdvr.add_msg_item( ref msg_buf, 0,  2, (IntPtr)0 );  // Item#1.5
+      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, Prilavel.Shdvr.I_U4, 1, ref DataID );  // Item#1.4.1 CJID
+	  len = Prilavel.Shdvr.add_msg_item( ref msg_buf, Prilavel.Shdvr.I_L,  2, IntPtr.Zero );  // Item#1.5
       strdat = "RCP001";
-      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, 64, 16, strdat );           // Item#1.5.1 RecipeID
+      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, Prilavel.Shdvr.I_A, 16, strdat );           // Item#1.5.1 RecipeID
       strdat = "PRJ001";
-      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, 64, 16, strdat );           // Item#1.5.2 ProcessJobID
+      len = Prilavel.Shdvr.add_msg_item( ref msg_buf, Prilavel.Shdvr.I_A, 16, strdat );           // Item#1.5.2 ProcessJobID
 
       int chno = get_chno();
       // As with the continuous sender, the receive size passed is 32 while rbuf is 1024 bytes.
-      int ret = Prilavel.Shdvr.SendRecv( chno, msg_buf.text, len, rbuf, 32, ref rlen, (IntPtr)0);  // 送受信実行
+      int ret = Prilavel.Shdvr.SendRecv( chno, msg_buf.text, len, rbuf, 32, ref rlen, IntPtr.Zero);  // 送受信実行
 
       // 送信結果を表示する
       msg_disp.disp_msg_detail( sbuf, len, 1 );
@@ -784,8 +782,8 @@ namespace PrinoRix
       int chno = cbChanel.SelectedIndex + 1;
       int ret = Prilavel.Shdvr.GetStatus( chno );
       OutLog(" * CH-" + chno + " status = " + ret);
-      // Status 3 means HSMS is selected, and every other value is treated as not selected.
-      if (ret == 3) OutLog( "    HSMS selected" );
+      // CHST_SELECTED means HSMS is selected, and every other value is treated as not selected.
+      if (ret == Prilavel.Shdvr.CHST_SELECTED) OutLog( "    HSMS selected" );
       else          OutLog( "    HSMS not selected" );
     }
 
@@ -814,9 +812,9 @@ namespace PrinoRix
       // 現在のChの Start/Select 状態を表示する
       int chno = get_chno();
       int ret = Prilavel.Shdvr.GetStatus( chno );
-      // The indicator turns lime only for status 3, the same value btnStatus_Click treats as
+      // The indicator turns lime only for CHST_SELECTED, the same value btnStatus_Click treats as
       // selected.
-      if (ret == 3) btnChStatus.BackColor = System.Drawing.Color.Lime;
+      if (ret == Prilavel.Shdvr.CHST_SELECTED) btnChStatus.BackColor = System.Drawing.Color.Lime;
       else          btnChStatus.BackColor = System.Drawing.Color.Black;
     }
 
@@ -831,19 +829,19 @@ namespace PrinoRix
       IntPtr ptr;
       String strbuf;
     
-      switch( (uint)(m.Msg) )
+      switch( m.Msg )
       { 
 
-        // Message 3000 carries a pointer to an ANSI string in WParam. It is read and logged
+        // Message WM_log carries a pointer to an ANSI string in WParam. It is read and logged
         // without a trailing newline, because OutText is used instead of OutLog.
-        case     3000:                
+        case     wm_class.WM_log:
           ptr = m.WParam;    
           strbuf = Marshal.PtrToStringAnsi( ptr );
           OutText( strbuf );
           break;
       }
 
-      // Every message, including 3000, is still passed to the base handler.
+      // Every message, including WM_log, is still passed to the base handler.
       base.WndProc( ref m );
     }
 

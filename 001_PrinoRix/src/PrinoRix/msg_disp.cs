@@ -29,14 +29,14 @@ namespace PrinoRix
         }
 
         /// <summary>
-        /// Passes the text to the main window as message 3000 with an ANSI pointer. SendMessage
+        /// Passes the text to the main window as message WM_log with an ANSI pointer. SendMessage
         /// does not return until the window has handled it, so the buffer can be freed right after
         /// the call.
         /// </summary>
         static public void OutText(string str)
         {
             IntPtr pstr = Marshal.StringToCoTaskMemAnsi(str);
-            WinAPI.SendMessage(h_main, 3000, pstr, IntPtr.Zero);
+            WinAPI.SendMessage(h_main, wm_class.WM_log, pstr, IntPtr.Zero);
             Marshal.FreeCoTaskMem(pstr);
         }
 
@@ -124,10 +124,10 @@ namespace PrinoRix
             int size = 0;
             for (; ; )
             {
-                // A return of -1 ends the item stream. Any other value is the item code that
+                // EI_NO_MORE_ITEM ends the item stream. Any other value is the item code that
                 // selects how the next item is read.
                 type = Shdvr.get_item_code_size(ref mdef, ref type, ref size, IntPtr.Zero);
-                if (type == -1)
+                if (type == Shdvr.EI_NO_MORE_ITEM)
                 {
                     // L_n[0] is never written by the code shown, so this extra closing mark is
                     // printed only if that changes.
@@ -139,7 +139,7 @@ namespace PrinoRix
                 }
                 switch (type)
                 {
-                    case 0x00:
+                    case Shdvr.I_L:
                         {
                             k = disp_L(ref mdef, level);
                             if (k > 0)
@@ -167,85 +167,85 @@ namespace PrinoRix
                             }
                             break;
                         }
-                    case 0x20:
+                    case Shdvr.I_B:
                         {
                             disp_B(ref mdef, level);
                             ck_level(ref level, L_n);
                             break;
                         }
-                    case 0x40:
+                    case Shdvr.I_A:
                         {
                             disp_A(ref mdef, level);
                             ck_level(ref level, L_n);
                             break;
                         }
-                    case 0x44:
+                    case Shdvr.I_J:
                         {
                             disp_J(ref mdef, level);
                             ck_level(ref level, L_n);
                             break;
                         }
-                    case 0x24:
+                    case Shdvr.I_BOOL:
                         {
                             disp_BOOL(ref mdef, level);
                             ck_level(ref level, L_n);
                             break;
                         }
-                    case 0x64:
+                    case Shdvr.I_I1:
                         {
                             disp_I1(ref mdef, level);
                             ck_level(ref level, L_n);
                             break;
                         }
-                    case 0x68:
+                    case Shdvr.I_I2:
                         {
                             disp_I2(ref mdef, level);
                             ck_level(ref level, L_n);
                             break;
                         }
-                    case 0x70:
+                    case Shdvr.I_I4:
                         {
                             disp_I4(ref mdef, level);
                             ck_level(ref level, L_n);
                             break;
                         }
-                    case 0x60:
+                    case Shdvr.I_I8:
                         {
                             disp_I8(ref mdef, level);
                             ck_level(ref level, L_n);
                             break;
                         }
-                    case 0xa4:
+                    case Shdvr.I_U1:
                         {
                             disp_U1(ref mdef, level);
                             ck_level(ref level, L_n);
                             break;
                         }
-                    case 0xa8:
+                    case Shdvr.I_U2:
                         {
                             disp_U2(ref mdef, level);
                             ck_level(ref level, L_n);
                             break;
                         }
-                    case 0xb0:
+                    case Shdvr.I_U4:
                         {
                             disp_U4(ref mdef, level);
                             ck_level(ref level, L_n);
                             break;
                         }
-                    case 0xa0:
+                    case Shdvr.I_U8:
                         {
                             disp_U8(ref mdef, level);
                             ck_level(ref level, L_n);
                             break;
                         }
-                    case 0x90:
+                    case Shdvr.I_F:
                         {
                             disp_F4(ref mdef, level);
                             ck_level(ref level, L_n);
                             break;
                         }
-                    case 0x80:
+                    case Shdvr.I_D:
                         {
                             disp_F8(ref mdef, level);
                             ck_level(ref level, L_n);
@@ -272,7 +272,7 @@ namespace PrinoRix
         /// </summary>
         static public int disp_L(ref Shdvr.TMSG_DEF mdef, int level)
         {
-            int p = Shdvr.get_data_item(ref mdef, 0, 1, IntPtr.Zero);
+            int p = Shdvr.get_data_item(ref mdef, Shdvr.I_L, 1, IntPtr.Zero);
             OutText(make_indent(level));
             if (p == 0) 
             {
@@ -291,7 +291,7 @@ namespace PrinoRix
 
             // At most 32 elements are read into the buffer, and n is the count actually returned.
             // The same limit holds for every numeric item type below.
-            int n = Shdvr.get_data_item(ref mdef, 0x20, 32, ref data[0]);
+            int n = Shdvr.get_data_item(ref mdef, Shdvr.I_B, 32, ref data[0]);
             OutText(make_indent(level));
             if (n == 0) OutLog(" <B[0]>");
             else if (n > 0)
@@ -311,7 +311,7 @@ namespace PrinoRix
             int j;
             byte[] data = new byte[32];
 
-            int n = Shdvr.get_data_item(ref mdef, 0x24, 32, ref data[0]);
+            int n = Shdvr.get_data_item(ref mdef, Shdvr.I_BOOL, 32, ref data[0]);
             OutText(make_indent(level));
             if (n == 0) OutLog(" <BOOL[0]>");
             else if (n > 0)
@@ -333,14 +333,14 @@ namespace PrinoRix
             // One byte more than the 1024 requested leaves room for the terminator written after
             // the n characters.
             IntPtr  rp = Marshal.AllocCoTaskMem(1024 + 1);
-            int n = Shdvr.get_data_item(ref mdef, 0x40, 1024, rp);
+            int n = Shdvr.get_data_item(ref mdef, Shdvr.I_A, 1024, rp);
             OutText(make_indent(level));
             if (n == 0) OutLog(" <A[0]>");
             else if (n > 0)
             {
                 // The returned text carries no terminator, so one is written at position n before
                 // the text is read back as a string.
-                Marshal.WriteByte(rp, n, (byte)0);
+                Marshal.WriteByte(rp, n, 0);
                 str = Marshal.PtrToStringAnsi(rp);
                 while (str.Length < n) str += " ";
                 OutLog(" <A[" + n.ToString() + "] = \"" + str + "\">");
@@ -357,12 +357,12 @@ namespace PrinoRix
             // Uses the same buffer and terminator steps as disp_A, but with the item code for the
             // J type.
             IntPtr rp = Marshal.AllocCoTaskMem(1024 + 1);
-            int n = Shdvr.get_data_item(ref mdef, 0x44, 1024, rp);
+            int n = Shdvr.get_data_item(ref mdef, Shdvr.I_J, 1024, rp);
             OutText(make_indent(level));
             if (n == 0) OutLog(" <J[0]>");
             else if (n > 0)
             {
-                Marshal.WriteByte(rp, n, (byte)0);
+                Marshal.WriteByte(rp, n, 0);
                 str = Marshal.PtrToStringAnsi(rp);
                 while (str.Length < n) str += " ";
                 OutLog(" <J[" + n.ToString() + "] = \"" + str + "\">");
@@ -377,7 +377,7 @@ namespace PrinoRix
             int j;
             byte[] data = new byte[32];
 
-            int n = Shdvr.get_data_item(ref mdef, 0x64, 32, ref data[0]);
+            int n = Shdvr.get_data_item(ref mdef, Shdvr.I_I1, 32, ref data[0]);
             OutText(make_indent(level));
             if (n == 0) OutLog(" <I1[0]>");
             else if (n > 0)
@@ -400,7 +400,7 @@ namespace PrinoRix
             int j;
             short[] data = new short[32];
 
-            int n = Shdvr.get_data_item(ref mdef, 0x68, 32, ref data[0]);
+            int n = Shdvr.get_data_item(ref mdef, Shdvr.I_I2, 32, ref data[0]);
             OutText(make_indent(level));
             if (n == 0) OutLog(" <I2[0]>");
             else if (n > 0)
@@ -423,7 +423,7 @@ namespace PrinoRix
             int j;
             int[] data = new int[32];
 
-            int n = Shdvr.get_data_item(ref mdef, 0x70, 32, ref data[0]);
+            int n = Shdvr.get_data_item(ref mdef, Shdvr.I_I4, 32, ref data[0]);
             OutText(make_indent(level));
             if (n == 0) OutLog(" <I4[0]>");
             else if (n > 0)
@@ -446,7 +446,7 @@ namespace PrinoRix
             int j;
             long[] data = new long[32];
 
-            int n = Shdvr.get_data_item(ref mdef, 0x60, 32, ref data[0]);
+            int n = Shdvr.get_data_item(ref mdef, Shdvr.I_I8, 32, ref data[0]);
             OutText(make_indent(level));
             if (n == 0) OutLog(" <I8[0]>");
             else if (n > 0)
@@ -470,7 +470,7 @@ namespace PrinoRix
             int j;
             byte[] data = new byte[32];
 
-            int n = Shdvr.get_data_item(ref mdef, 0xa4, 32, ref data[0]);
+            int n = Shdvr.get_data_item(ref mdef, Shdvr.I_U1, 32, ref data[0]);
             OutText(make_indent(level));
             if (n == 0) OutLog(" <U1[0]>");
             else if (n > 0)
@@ -493,7 +493,7 @@ namespace PrinoRix
             int j;
             ushort[] data = new ushort[32];
 
-            int n = Shdvr.get_data_item(ref mdef, 0xa8, 32, ref data[0]);
+            int n = Shdvr.get_data_item(ref mdef, Shdvr.I_U2, 32, ref data[0]);
             OutText(make_indent(level));
             if (n == 0) OutLog(" <U2[0]>");
             else if (n > 0)
@@ -516,7 +516,7 @@ namespace PrinoRix
             int j;
             uint[] data = new uint[32];
 
-            int n = Shdvr.get_data_item(ref mdef, 0xb0, 32, ref data[0]);
+            int n = Shdvr.get_data_item(ref mdef, Shdvr.I_U4, 32, ref data[0]);
             OutText(make_indent(level));
             if (n == 0) OutLog(" <U4[0]>");
             else if (n > 0)
@@ -539,7 +539,7 @@ namespace PrinoRix
             int j;
             ulong[] data = new ulong[32];
 
-            int n = Shdvr.get_data_item(ref mdef, 0xa0, 32, ref data[0]);
+            int n = Shdvr.get_data_item(ref mdef, Shdvr.I_U8, 32, ref data[0]);
             OutText(make_indent(level));
             if (n == 0) OutLog(" <U8[0]>");
             else if (n > 0)
@@ -563,7 +563,7 @@ namespace PrinoRix
             int j;
             float[] data = new float[32];
 
-            int n = Shdvr.get_data_item(ref mdef, 0x90, 32, ref data[0]);
+            int n = Shdvr.get_data_item(ref mdef, Shdvr.I_F, 32, ref data[0]);
             OutText(make_indent(level));
             if (n == 0) OutLog(" <F4[0]>");
             else if (n > 0)
@@ -586,7 +586,7 @@ namespace PrinoRix
             int j;
             double[] data = new double[32];
 
-            int n = Shdvr.get_data_item(ref mdef, 0x80, 32, ref data[0]);
+            int n = Shdvr.get_data_item(ref mdef, Shdvr.I_D, 32, ref data[0]);
             OutText(make_indent(level));
             if (n == 0) OutLog(" <F8[0]>");
             else if (n > 0)

@@ -68,7 +68,7 @@ namespace PrinoRix
                                 // The S1F13 reply depends on the result of reading the first item
                                 // as a list: 0 takes one branch, 2 another, and anything else is
                                 // denied.
-                                ei = Shdvr.get_data_item(ref recvmsg, 0, 1, IntPtr.Zero);
+                                ei = Shdvr.get_data_item(ref recvmsg, Shdvr.I_L, 1, IntPtr.Zero);
                                 if (ei == 0) //List
                                 {
                                     // Replies with a two-element list holding an acknowledge byte

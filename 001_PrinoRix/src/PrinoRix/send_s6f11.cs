@@ -44,27 +44,27 @@ namespace PrinoRix
             {
                 // The wait bit is 1, so SendRecv waits for the host's reply; sybt is all zeros.
                 len = Shdvr.set_msg_head(ref smsg, sptr, 1024, 6, 11, 1, sybt);
-                // Lists use code 0x00, the same as I_L; the top-level list has three elements:
-                // the data ID, the event ID and the list of two reports.
-                len = Shdvr.add_msg_item(ref smsg, 0x00, 0x03, IntPtr.Zero);
+                // The top-level list has three elements: the data ID, the event ID and the list of
+                // two reports.
+                len = Shdvr.add_msg_item(ref smsg, Shdvr.I_L, 0x03, IntPtr.Zero);
                     UInt32 ContID = 1122;
                     len = Shdvr.add_msg_item(ref smsg, Shdvr.I_U4, 1, ref ContID);
                     UInt32 CCode = 3456;
                     len = Shdvr.add_msg_item(ref smsg, Shdvr.I_U4, 1, ref CCode);
-                    len = Shdvr.add_msg_item(ref smsg, 0x00, 0x02, IntPtr.Zero);
-                    len = Shdvr.add_msg_item(ref smsg, 0x00, 0x02, IntPtr.Zero);
+                    len = Shdvr.add_msg_item(ref smsg, Shdvr.I_L, 0x02, IntPtr.Zero);
+                    len = Shdvr.add_msg_item(ref smsg, Shdvr.I_L, 0x02, IntPtr.Zero);
                         UInt32 DataID = 1200;
                         len = Shdvr.add_msg_item(ref smsg, Shdvr.I_U4, 1, ref DataID);
-                        len = Shdvr.add_msg_item(ref smsg, 0x00, 0x02, IntPtr.Zero);
+                        len = Shdvr.add_msg_item(ref smsg, Shdvr.I_L, 0x02, IntPtr.Zero);
                             string CarrID = "CAR0001";
                             // The length of 16 is larger than the seven-character CarrID.
                             len = Shdvr.add_msg_item(ref smsg, Shdvr.I_A, 16, CarrID);
                             UInt16 SlotNo = 1;
                             len = Shdvr.add_msg_item(ref smsg, Shdvr.I_U2, 1, ref SlotNo);
-                        len = Shdvr.add_msg_item(ref smsg, 0x00, 0x02, IntPtr.Zero);
+                        len = Shdvr.add_msg_item(ref smsg, Shdvr.I_L, 0x02, IntPtr.Zero);
                             DataID = 1201;
                             len = Shdvr.add_msg_item(ref smsg, Shdvr.I_U4, 1, ref DataID);
-                            len = Shdvr.add_msg_item(ref smsg, 0x00, 0x02, IntPtr.Zero);
+                            len = Shdvr.add_msg_item(ref smsg, Shdvr.I_L, 0x02, IntPtr.Zero);
                                 string rcpName = "RCP001";
                                 len = Shdvr.add_msg_item(ref smsg, Shdvr.I_A, 16, rcpName);
                                 string projName = "PRJ001";
