@@ -19,10 +19,6 @@ Private s6f11_class As send_s6f11
 
 'クラス定数呼び出し
 Const MAX_LOG_LINE As Integer = 3000
-''' <summary>
-''' OutText removes 500 lines with the literal range 0 To 499, not with this constant, so change
-''' both together.
-''' </summary>
 Const LOG_MARGINE As Integer = 500
 
 ''' <summary>
@@ -199,8 +195,8 @@ Private Sub btnHS1F13_Click(ByVal sender As Object, ByVal e As EventArgs) Handle
 
     rhpl = 0
 	mlen = Prilavel.Shdvr.set_msg_head(msg, hp, rhps, 1, 13, 1, a)
-    ' Format code 0 is a list whose count is its element count, so 0, 0 appends an empty list.
-    msglen = Prilavel.Shdvr.add_msg_item(msg, 0, 0, New IntPtr(0))
+    ' I_L is a list whose count is its element count, so I_L, 0 appends an empty list.
+    msglen = Prilavel.Shdvr.add_msg_item(msg, Prilavel.Shdvr.I_L, 0, IntPtr.Zero)
 
 	' Each add_msg_item returns the running message length, and only the last value returned is
 	' sent.
@@ -301,7 +297,7 @@ Private Sub btnS2F31_Click(ByVal sender As Object, ByVal e As EventArgs) Handles
 
     rhpl = 0
     mlen = Prilavel.Shdvr.set_msg_head(msg, hp, rhps, 2, 31, 1, a)
-    msglen = Prilavel.Shdvr.add_msg_item(msg, 64, 16, str)          
+    msglen = Prilavel.Shdvr.add_msg_item(msg, Prilavel.Shdvr.I_A, 16, str)          
 
     ei = Prilavel.Shdvr.SendRecv(get_chno(), msg.text, msglen, rhp, rhps, rhpl, 0)
     msg_disp.disp_msg_detail(hp, msglen, 1)
@@ -334,24 +330,24 @@ Private Sub btnS3F17_Click(ByVal sender As Object, ByVal e As EventArgs) Handles
 
     rhpl = 0
     mlen = Prilavel.Shdvr.set_msg_head(msg, hp, 1024, 3, 17, 1, a)
-    msglen = Prilavel.Shdvr.add_msg_item(msg, 0, 6, New IntPtr(0))
+    msglen = Prilavel.Shdvr.add_msg_item(msg, Prilavel.Shdvr.I_L, 6, IntPtr.Zero)
 
     car = 1122
-    ' Code 176 is paired with UInt32 values and 168 with UInt16 values throughout this file. Keep
-    ' the variable type matching the code.
-    msglen = Prilavel.Shdvr.add_msg_item(msg, 176, 1, car)
+    ' I_U4 is paired with UInt32 values and I_U2 with UInt16 values throughout this file. Keep the
+    ' variable type matching the code.
+    msglen = Prilavel.Shdvr.add_msg_item(msg, Prilavel.Shdvr.I_U4, 1, car)
 
     str = "ProceedWithCarrier"
-    msglen = Prilavel.Shdvr.add_msg_item(msg, 64, 30, str)  '64 -> ASCII
+    msglen = Prilavel.Shdvr.add_msg_item(msg, Prilavel.Shdvr.I_A, 30, str)
     str2 = "CAR0001"
-    msglen = Prilavel.Shdvr.add_msg_item(msg, 64, 16, str2) '64 -> ASCII
+    msglen = Prilavel.Shdvr.add_msg_item(msg, Prilavel.Shdvr.I_A, 16, str2)
 
     port = 1
-    msglen = Prilavel.Shdvr.add_msg_item(msg, 168, 1, port)
+    msglen = Prilavel.Shdvr.add_msg_item(msg, Prilavel.Shdvr.I_U2, 1, port)
     car = 1
-    msglen = Prilavel.Shdvr.add_msg_item(msg, 176, 1, car)
+    msglen = Prilavel.Shdvr.add_msg_item(msg, Prilavel.Shdvr.I_U4, 1, car)
 
-    msglen = Prilavel.Shdvr.add_msg_item(msg, 0, 0, New IntPtr(0))
+    msglen = Prilavel.Shdvr.add_msg_item(msg, Prilavel.Shdvr.I_L, 0, IntPtr.Zero)
 
     ei = Prilavel.Shdvr.SendRecv(get_chno(), msg.text, msglen, rhp, rhps, rhpl, 0)
     msg_disp.disp_msg_detail(hp, msglen, 1)
@@ -382,23 +378,23 @@ Private Sub btnS2F41_Click(ByVal sender As Object, ByVal e As EventArgs) Handles
 
     rhpl = 0
     mlen = Prilavel.Shdvr.set_msg_head(msg, hp, 1024, 2, 41, 1, a)
-    msglen = Prilavel.Shdvr.add_msg_item(msg, 0, 2, New IntPtr(0))
+    msglen = Prilavel.Shdvr.add_msg_item(msg, Prilavel.Shdvr.I_L, 2, IntPtr.Zero)
     item1 = "PP-select"
-    msglen = Prilavel.Shdvr.add_msg_item(msg, 64, 16, item1)   '64 -> ASCII
+    msglen = Prilavel.Shdvr.add_msg_item(msg, Prilavel.Shdvr.I_A, 16, item1) 
 
-    msglen = Prilavel.Shdvr.add_msg_item(msg, 0, 2, New IntPtr(0))
-    msglen = Prilavel.Shdvr.add_msg_item(msg, 0, 2, New IntPtr(0))
+    msglen = Prilavel.Shdvr.add_msg_item(msg, Prilavel.Shdvr.I_L, 2, IntPtr.Zero)
+    msglen = Prilavel.Shdvr.add_msg_item(msg, Prilavel.Shdvr.I_L, 2, IntPtr.Zero)
 
-    msglen = Prilavel.Shdvr.add_msg_item(msg, 64, 16, "CarrierID")  '64 -> ASCII
+    msglen = Prilavel.Shdvr.add_msg_item(msg, Prilavel.Shdvr.I_A, 16, "CarrierID")
 
     item1 = "CAR0001"
-    msglen = Prilavel.Shdvr.add_msg_item(msg, 64, 16, item1) '64 -> ASCII
+    msglen = Prilavel.Shdvr.add_msg_item(msg, Prilavel.Shdvr.I_A, 16, item1)
 
-    msglen = Prilavel.Shdvr.add_msg_item(msg, 0, 2, New IntPtr(0))
-    msglen = Prilavel.Shdvr.add_msg_item(msg, 64, 16, "PORTID")  '64 -> ASCII
+    msglen = Prilavel.Shdvr.add_msg_item(msg, Prilavel.Shdvr.I_L, 2, IntPtr.Zero)
+    msglen = Prilavel.Shdvr.add_msg_item(msg, Prilavel.Shdvr.I_A, 16, "PORTID")
 
     item2 = 2
-    msglen = Prilavel.Shdvr.add_msg_item(msg, 168, 1, item2)
+    msglen = Prilavel.Shdvr.add_msg_item(msg, Prilavel.Shdvr.I_U2, 1, item2)
 
 
     '***** send and receive *****
@@ -414,7 +410,6 @@ Private Sub btnS2F41_Click(ByVal sender As Object, ByVal e As EventArgs) Handles
 End Sub
 Private Sub btnS8F1_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnS8F1.Click
     Dim strl As String
-    Dim log1(15) As Boolean
     Dim int1(15) As Short
     Dim uin1(15) As UInt16
     Dim lo1(15) As Integer
@@ -423,7 +418,6 @@ Private Sub btnS8F1_Click(ByVal sender As Object, ByVal e As EventArgs) Handles 
     Dim ulng1(15) As UInt64  
     Dim flo4(15) As Single
     Dim flo8(15) As Double
-    Dim char1(63) As Char
     Dim byt1(63) As Byte
 
     Dim ei As Integer
@@ -442,55 +436,55 @@ Private Sub btnS8F1_Click(ByVal sender As Object, ByVal e As EventArgs) Handles 
 
 
     '★Items
-    msglen = Prilavel.Shdvr.add_msg_item(msg, 0, 6, New IntPtr(0))     'List-L06
-    msglen = Prilavel.Shdvr.add_msg_item(msg, 0, 2, New IntPtr(0))     'List-L02
+    msglen = Prilavel.Shdvr.add_msg_item(msg, Prilavel.Shdvr.I_L, 6, IntPtr.Zero)     'List-L06
+    msglen = Prilavel.Shdvr.add_msg_item(msg, Prilavel.Shdvr.I_L, 2, IntPtr.Zero)     'List-L02
 
     strl = "これは全Formatのテストです。"
-    msglen = Prilavel.Shdvr.add_msg_item(msg, 64, 32, strl)        'A32
+    msglen = Prilavel.Shdvr.add_msg_item(msg, Prilavel.Shdvr.I_A, 32, strl)        'A32
     strl = "これはformat I_Jのテストです。"
-    msglen = Prilavel.Shdvr.add_msg_item(msg, 68, 32, strl)        'J32
+    msglen = Prilavel.Shdvr.add_msg_item(msg, Prilavel.Shdvr.I_J, 32, strl)        'J32
 
-    msglen = Prilavel.Shdvr.add_msg_item(msg, 0, 4, New IntPtr(0))    'List-L04
+    msglen = Prilavel.Shdvr.add_msg_item(msg, Prilavel.Shdvr.I_L, 4, IntPtr.Zero)    'List-L04
 
     byt1(0) = 1 : byt1(1) = 2 : byt1(2) = 3 : byt1(3) = 4                 'Byte1
     ' Each array item passes its first element with a count of 4, and only elements 0 to 3 are set
     ' before each call.
-    msglen = Prilavel.Shdvr.add_msg_item(msg, 32, 4, byt1(0))
+    msglen = Prilavel.Shdvr.add_msg_item(msg, Prilavel.Shdvr.I_B, 4, byt1(0))
     byt1(0) = 1 : byt1(1) = 0 : byt1(2) = 1 : byt1(3) = 0
-    msglen = Prilavel.Shdvr.add_msg_item(msg, 36, 4, byt1(0))         'Byte2
+    msglen = Prilavel.Shdvr.add_msg_item(msg, Prilavel.Shdvr.I_BOOL, 4, byt1(0))         'Byte2
     byt1(0) = 1 : byt1(1) = 2 : byt1(2) = 3 : byt1(3) = 4       'I1, one byte each
-    msglen = Prilavel.Shdvr.add_msg_item(msg, 100, 4, byt1(0))        'A4
+    msglen = Prilavel.Shdvr.add_msg_item(msg, Prilavel.Shdvr.I_I1, 4, byt1(0))        'A4
 
     byt1(0) = 4 : byt1(1) = 5 : byt1(2) = 6 : byt1(3) = 7
-    msglen = Prilavel.Shdvr.add_msg_item(msg, 164, 4, byt1(0))        '(Boolean)Disp4
+    msglen = Prilavel.Shdvr.add_msg_item(msg, Prilavel.Shdvr.I_U1, 4, byt1(0))        '(Boolean)Disp4
 
-    msglen = Prilavel.Shdvr.add_msg_item(msg, 0, 2, New IntPtr(0))    'List-L02
+    msglen = Prilavel.Shdvr.add_msg_item(msg, Prilavel.Shdvr.I_L, 2, IntPtr.Zero)    'List-L02
 
     int1(0) = 1 : int1(1) = 2 : int1(2) = 3 : int1(3) = 4              'Int16-1
-    msglen = Prilavel.Shdvr.add_msg_item(msg, 104, 4, int1(0))
+    msglen = Prilavel.Shdvr.add_msg_item(msg, Prilavel.Shdvr.I_I2, 4, int1(0))
     uin1(0) = 4 : uin1(1) = 5 : uin1(2) = 6 : uin1(3) = 7               'UInt16-1
-    msglen = Prilavel.Shdvr.add_msg_item(msg, 168, 4, uin1(0))            
+    msglen = Prilavel.Shdvr.add_msg_item(msg, Prilavel.Shdvr.I_U2, 4, uin1(0))            
 
-    msglen = Prilavel.Shdvr.add_msg_item(msg, 0, 2, New IntPtr(0))    'List-L02
+    msglen = Prilavel.Shdvr.add_msg_item(msg, Prilavel.Shdvr.I_L, 2, IntPtr.Zero)    'List-L02
 
     lo1(0) = 1 : lo1(1) = 2 : lo1(2) = 3 : lo1(3) = 4               'Int32-1
-    msglen = Prilavel.Shdvr.add_msg_item(msg, 112, 4, lo1(0))
+    msglen = Prilavel.Shdvr.add_msg_item(msg, Prilavel.Shdvr.I_I4, 4, lo1(0))
     uint1(0) = 4 : uint1(1) = 5 : uint1(2) = 6 : uint1(3) = 7      'UInt32-1
-    msglen = Prilavel.Shdvr.add_msg_item(msg, 176, 4, uint1(0))
+    msglen = Prilavel.Shdvr.add_msg_item(msg, Prilavel.Shdvr.I_U4, 4, uint1(0))
 
-    msglen = Prilavel.Shdvr.add_msg_item(msg, 0, 2, New IntPtr(0))    'List-L02
+    msglen = Prilavel.Shdvr.add_msg_item(msg, Prilavel.Shdvr.I_L, 2, IntPtr.Zero)    'List-L02
 
     in64(0) = 1 : in64(1) = 2 : in64(2) = 3 : in64(3) = 4    'Int64-1
-    msglen = Prilavel.Shdvr.add_msg_item(msg, 96, 4, in64(0))
+    msglen = Prilavel.Shdvr.add_msg_item(msg, Prilavel.Shdvr.I_I8, 4, in64(0))
     ulng1(0) = 4 : ulng1(1) = 5 : ulng1(2) = 6 : ulng1(3) = 7            'UInt64-1
-    msglen = Prilavel.Shdvr.add_msg_item(msg, 160, 4, ulng1(0))
+    msglen = Prilavel.Shdvr.add_msg_item(msg, Prilavel.Shdvr.I_U8, 4, ulng1(0))
 
-    msglen = Prilavel.Shdvr.add_msg_item(msg, 0, 2, New IntPtr(0))    'List-L02
+    msglen = Prilavel.Shdvr.add_msg_item(msg, Prilavel.Shdvr.I_L, 2, IntPtr.Zero)    'List-L02
 
     flo4(0) = 1.1 : flo4(1) = 2.2 : flo4(2) = 3.3 : flo4(3) = 4.4       'Float4
-    msglen = Prilavel.Shdvr.add_msg_item(msg, 144, 4, flo4(0))
+    msglen = Prilavel.Shdvr.add_msg_item(msg, Prilavel.Shdvr.I_F, 4, flo4(0))
     flo8(0) = 4.4 : flo8(1) = 5.5 : flo8(2) = 6.6 : flo8(3) = 7.7   'Flost8
-    msglen = Prilavel.Shdvr.add_msg_item(msg, 128, 4, flo8(0))
+    msglen = Prilavel.Shdvr.add_msg_item(msg, Prilavel.Shdvr.I_D, 4, flo8(0))
 
     '***** send and receive *****
     ei = Prilavel.Shdvr.SendRecv(get_chno(), msg.text, msglen, rhp, 1024, rhpl, 0)
@@ -520,11 +514,11 @@ Private Sub btnES1F13_Click(ByVal sender As Object, ByVal e As EventArgs) Handle
     Dim str As String
     rhpl = 0
 	mlen = Prilavel.Shdvr.set_msg_head(msg, hp, rhps, 1, 13, 1, a)
-	msglen = Prilavel.Shdvr.add_msg_item(msg, 0, 2, New IntPtr(0))
+	msglen = Prilavel.Shdvr.add_msg_item(msg, Prilavel.Shdvr.I_L, 2, IntPtr.Zero)
 	str = "EQ1000"
-	msglen = Prilavel.Shdvr.add_msg_item(msg, 64, 6, str)
+	msglen = Prilavel.Shdvr.add_msg_item(msg, Prilavel.Shdvr.I_A, 6, str)
 	str = "REV-10"
-	msglen = Prilavel.Shdvr.add_msg_item(msg, 64, 6, str)
+	msglen = Prilavel.Shdvr.add_msg_item(msg, Prilavel.Shdvr.I_A, 6, str)
 
 	ei = Prilavel.Shdvr.SendRecv(get_chno(), msg.text, msglen, rhp, rhps, rhpl, 0)
 	msg_disp.disp_msg_detail(hp, msglen, 1)
@@ -557,17 +551,17 @@ Private Sub btnS5F1_Click(ByVal sender As Object, ByVal e As EventArgs) Handles 
 
     rhpl = 0
 	mlen = Prilavel.Shdvr.set_msg_head(msg, hp, rhps, 5, 1, 1, a)
-	msglen = Prilavel.Shdvr.add_msg_item(msg, 0, 3, New IntPtr(0))
+	msglen = Prilavel.Shdvr.add_msg_item(msg, Prilavel.Shdvr.I_L, 3, IntPtr.Zero)
 
 	pri = 146
-	msglen = Prilavel.Shdvr.add_msg_item(msg, 32, 1, pri)
+	msglen = Prilavel.Shdvr.add_msg_item(msg, Prilavel.Shdvr.I_B, 1, pri)
 
 	id = 1234
-	msglen = Prilavel.Shdvr.add_msg_item(msg, 176, 1, id)
+	msglen = Prilavel.Shdvr.add_msg_item(msg, Prilavel.Shdvr.I_U4, 1, id)
 
 	' The string is exactly 40 characters, "ALARM-" plus 34 digits, matching the A40 length.
 	str = "ALARM-1234123456789012345678901234567890"
-	msglen = Prilavel.Shdvr.add_msg_item(msg, 64, 40, str)
+	msglen = Prilavel.Shdvr.add_msg_item(msg, Prilavel.Shdvr.I_A, 40, str)
 
 	ei = Prilavel.Shdvr.SendRecv(get_chno(), msg.text, msglen, rhp, rhps, rhpl, 0)
 	msg_disp.disp_msg_detail(hp, msglen, 1)
@@ -599,22 +593,22 @@ Private Sub btnS6F11_Click(ByVal sender As Object, ByVal e As EventArgs) Handles
 
     rhpl = 0
     mlen = Prilavel.Shdvr.set_msg_head(msg, hp, 1024, 6, 11, 1, a)
-    msglen = Prilavel.Shdvr.add_msg_item(msg, 0, 3, New IntPtr(0))   '; List L03
-    cid = 1122 : msglen = Prilavel.Shdvr.add_msg_item(msg, 176, 1, cid) '; Data id
-	rid = 3456 : msglen = Prilavel.Shdvr.add_msg_item(msg, 176, 1, rid)  '; Report id
+    msglen = Prilavel.Shdvr.add_msg_item(msg, Prilavel.Shdvr.I_L, 3, IntPtr.Zero)   '; List L03
+    cid = 1122 : msglen = Prilavel.Shdvr.add_msg_item(msg, Prilavel.Shdvr.I_U4, 1, cid) '; Data id
+	rid = 3456 : msglen = Prilavel.Shdvr.add_msg_item(msg, Prilavel.Shdvr.I_U4, 1, rid)  '; Report id
 
-	msglen = Prilavel.Shdvr.add_msg_item(msg, 0, 2, New IntPtr(0))   '; List L02
-	msglen = Prilavel.Shdvr.add_msg_item(msg, 0, 2, New IntPtr(0))   '; List L02
-	rid = 1200 : msglen = Prilavel.Shdvr.add_msg_item(msg, 176, 1, rid)  '; Report id
-	msglen = Prilavel.Shdvr.add_msg_item(msg, 0, 2, New IntPtr(0))   '; List L02
+	msglen = Prilavel.Shdvr.add_msg_item(msg, Prilavel.Shdvr.I_L, 2, IntPtr.Zero)   '; List L02
+	msglen = Prilavel.Shdvr.add_msg_item(msg, Prilavel.Shdvr.I_L, 2, IntPtr.Zero)   '; List L02
+	rid = 1200 : msglen = Prilavel.Shdvr.add_msg_item(msg, Prilavel.Shdvr.I_U4, 1, rid)  '; Report id
+	msglen = Prilavel.Shdvr.add_msg_item(msg, Prilavel.Shdvr.I_L, 2, IntPtr.Zero)   '; List L02
 
-	str1 = "CAR0001" : msglen = Prilavel.Shdvr.add_msg_item(msg, 64, 16, str1)
-	port = 1 : msglen = Prilavel.Shdvr.add_msg_item(msg, 168, 1, port)
-	msglen = Prilavel.Shdvr.add_msg_item(msg, 0, 2, New IntPtr(0))   '; List L02
-	rid = 1201 : msglen = Prilavel.Shdvr.add_msg_item(msg, 176, 1, rid)   '; Report id
-	msglen = Prilavel.Shdvr.add_msg_item(msg, 0, 2, New IntPtr(0))   '; List L02
-	str2 = "RCP001" : msglen = Prilavel.Shdvr.add_msg_item(msg, 64, 16, str2)
-	str3 = "PRJ001" : msglen = Prilavel.Shdvr.add_msg_item(msg, 64, 16, str3)
+	str1 = "CAR0001" : msglen = Prilavel.Shdvr.add_msg_item(msg, Prilavel.Shdvr.I_A, 16, str1)
+	port = 1 : msglen = Prilavel.Shdvr.add_msg_item(msg, Prilavel.Shdvr.I_U2, 1, port)
+	msglen = Prilavel.Shdvr.add_msg_item(msg, Prilavel.Shdvr.I_L, 2, IntPtr.Zero)   '; List L02
+	rid = 1201 : msglen = Prilavel.Shdvr.add_msg_item(msg, Prilavel.Shdvr.I_U4, 1, rid)   '; Report id
+	msglen = Prilavel.Shdvr.add_msg_item(msg, Prilavel.Shdvr.I_L, 2, IntPtr.Zero)   '; List L02
+	str2 = "RCP001" : msglen = Prilavel.Shdvr.add_msg_item(msg, Prilavel.Shdvr.I_A, 16, str2)
+	str3 = "PRJ001" : msglen = Prilavel.Shdvr.add_msg_item(msg, Prilavel.Shdvr.I_A, 16, str3)
 
     '***** send and receive *****
     ei = Prilavel.Shdvr.SendRecv(get_chno(), msg.text, msglen, rhp, 32, rhpl, 0)
@@ -662,7 +656,7 @@ Public Sub OutText(ByVal str As String)
         ' The log is trimmed in bulk. The 3001st entry drops the oldest 500, leaving 2501, and
         ' txtLog is then rebuilt from LogList so both hold the same text.
         If LogList.Items.Count > MAX_LOG_LINE Then
-            For i As Integer = 0 To 499
+            For i As Integer = 0 To LOG_MARGINE - 1
                 LogList.Items.RemoveAt(0)
             Next
             txtLog.Clear()
@@ -695,8 +689,8 @@ Private Sub btnStatus_Click(ByVal sender As System.Object, ByVal e As System.Eve
     chno = cbChanel.SelectedIndex + 1
     ei = Prilavel.Shdvr.GetStatus(chno)
     OutLog(" * CH-" & chno.ToString() & " status = " & ei.ToString())
-    ' Status 3 is reported as selected, and timer1_Tick tests the same value.
-    If (ei = 3) Then
+    ' CHST_SELECTED is reported as selected, and timer1_Tick tests the same value.
+    If (ei = Prilavel.Shdvr.CHST_SELECTED) Then
         OutLog("    HSMS selected")
     Else
         OutLog("    HSMS not selected")
@@ -747,7 +741,7 @@ Private Sub timer1_Tick(ByVal sender As System.Object, ByVal e As System.EventAr
 	' Only the channel selected in the combo box is checked, so the indicator follows the
 	' selection.
 	st = Prilavel.Shdvr.GetStatus(get_chno())
-	If (st = 3) Then
+	If (st = Prilavel.Shdvr.CHST_SELECTED) Then
 		btnChStatus.BackColor = Color.Lime
 	Else
 		btnChStatus.BackColor = Color.Black
@@ -761,7 +755,7 @@ Protected Overrides Sub WndProc(ByRef m As System.Windows.Forms.Message)
 	Dim dt As String
 
 	Select Case m.Msg
-		Case 3000        'ユーザが使用出来るメッセージID
+		Case wm_class.WM_log        'ユーザが使用出来るメッセージID
 			ap = m.WParam
 			' WParam carries a pointer to an ANSI string, which is appended without a line break.
 			dt = PtrToStringAnsi(ap)
@@ -769,7 +763,7 @@ Protected Overrides Sub WndProc(ByRef m As System.Windows.Forms.Message)
 		Case Else
 	End Select
 
-	' The base handler still runs for every message, including 3000.
+	' The base handler still runs for every message, including WM_log.
 	MyBase.WndProc(m)
 
 End Sub
@@ -858,54 +852,54 @@ Public Class poll_msg
 								' r_items selects the reply. A value of 0 gets a reply with the
 								' two identity strings, 2 gets an empty list, and any other value
 								' gets a byte of 1.
-								r_items = Prilavel.Shdvr.get_data_item(r_msg, 0, 1, New IntPtr(0))
+								r_items = Prilavel.Shdvr.get_data_item(r_msg, Prilavel.Shdvr.I_L, 1, IntPtr.Zero)
 								Select Case r_items
 									Case 0    'No data
-										s_hl = Prilavel.Shdvr.add_msg_item(s_msg, 0, 2, New IntPtr(0))
-										li = 0 : s_hl = Prilavel.Shdvr.add_msg_item(s_msg, 32, 1, li)
-										s_hl = Prilavel.Shdvr.add_msg_item(s_msg, 0, 2, New IntPtr(0))
-										s_hl = Prilavel.Shdvr.add_msg_item(s_msg, 64, 6, "MODEL1")
-										s_hl = Prilavel.Shdvr.add_msg_item(s_msg, 64, 6, "SOFTR1")
+										s_hl = Prilavel.Shdvr.add_msg_item(s_msg, Prilavel.Shdvr.I_L, 2, IntPtr.Zero)
+										li = 0 : s_hl = Prilavel.Shdvr.add_msg_item(s_msg, Prilavel.Shdvr.I_B, 1, li)
+										s_hl = Prilavel.Shdvr.add_msg_item(s_msg, Prilavel.Shdvr.I_L, 2, IntPtr.Zero)
+										s_hl = Prilavel.Shdvr.add_msg_item(s_msg, Prilavel.Shdvr.I_A, 6, "MODEL1")
+										s_hl = Prilavel.Shdvr.add_msg_item(s_msg, Prilavel.Shdvr.I_A, 6, "SOFTR1")
 									Case 2
-										s_hl = Prilavel.Shdvr.add_msg_item(s_msg, 0, 2, New IntPtr(0))
-										li = 0 : s_hl = Prilavel.Shdvr.add_msg_item(s_msg, 32, 1, li)
-										s_hl = Prilavel.Shdvr.add_msg_item(s_msg, 0, 0, New IntPtr(0))
+										s_hl = Prilavel.Shdvr.add_msg_item(s_msg, Prilavel.Shdvr.I_L, 2, IntPtr.Zero)
+										li = 0 : s_hl = Prilavel.Shdvr.add_msg_item(s_msg, Prilavel.Shdvr.I_B, 1, li)
+										s_hl = Prilavel.Shdvr.add_msg_item(s_msg, Prilavel.Shdvr.I_L, 0, IntPtr.Zero)
 									Case Else
-										s_hl = Prilavel.Shdvr.add_msg_item(s_msg, 0, 2, New IntPtr(0))
-										li = 1 : s_hl = Prilavel.Shdvr.add_msg_item(s_msg, 32, 1, li)
-										s_hl = Prilavel.Shdvr.add_msg_item(s_msg, 0, 0, New IntPtr(0))
+										s_hl = Prilavel.Shdvr.add_msg_item(s_msg, Prilavel.Shdvr.I_L, 2, IntPtr.Zero)
+										li = 1 : s_hl = Prilavel.Shdvr.add_msg_item(s_msg, Prilavel.Shdvr.I_B, 1, li)
+										s_hl = Prilavel.Shdvr.add_msg_item(s_msg, Prilavel.Shdvr.I_L, 0, IntPtr.Zero)
 								End Select
 
 								r = Prilavel.Shdvr.Send(chno, s_buf, s_hl, s_len)
 
 							Case &H10F, &H111 'S1F15, S1F17
 								li = 0
-								s_hl = Prilavel.Shdvr.add_msg_item(s_msg, 32, 1, li)
+								s_hl = Prilavel.Shdvr.add_msg_item(s_msg, Prilavel.Shdvr.I_B, 1, li)
 								r = Prilavel.Shdvr.Send(chno, s_buf, s_hl, s_len)
 
 							Case &H21F      'S2F31
 								li = 0
-								s_hl = Prilavel.Shdvr.add_msg_item(s_msg, 32, 1, li)
+								s_hl = Prilavel.Shdvr.add_msg_item(s_msg, Prilavel.Shdvr.I_B, 1, li)
 								r = Prilavel.Shdvr.Send(chno, s_buf, s_hl, s_len)
-								Prilavel.Shdvr.add_msg_item(s_msg, 0, 0, New IntPtr(0))
+								Prilavel.Shdvr.add_msg_item(s_msg, Prilavel.Shdvr.I_L, 0, IntPtr.Zero)
 
 							Case &H229      'S2F41
 								li = 0
-								s_hl = Prilavel.Shdvr.add_msg_item(s_msg, 0, 2, New IntPtr(0))
-								s_hl = Prilavel.Shdvr.add_msg_item(s_msg, 32, 1, li)
-								s_hl = Prilavel.Shdvr.add_msg_item(s_msg, 0, 0, New IntPtr(0))
+								s_hl = Prilavel.Shdvr.add_msg_item(s_msg, Prilavel.Shdvr.I_L, 2, IntPtr.Zero)
+								s_hl = Prilavel.Shdvr.add_msg_item(s_msg, Prilavel.Shdvr.I_B, 1, li)
+								s_hl = Prilavel.Shdvr.add_msg_item(s_msg, Prilavel.Shdvr.I_L, 0, IntPtr.Zero)
 								r = Prilavel.Shdvr.Send(chno, s_buf, s_hl, s_len)
 
 							Case &H311      'S3F17
 								li = 0
-								s_hl = Prilavel.Shdvr.add_msg_item(s_msg, 0, 2, New IntPtr(0))
-								s_hl = Prilavel.Shdvr.add_msg_item(s_msg, 164, 1, li)
-								s_hl = Prilavel.Shdvr.add_msg_item(s_msg, 0, 0, New IntPtr(0))
+								s_hl = Prilavel.Shdvr.add_msg_item(s_msg, Prilavel.Shdvr.I_L, 2, IntPtr.Zero)
+								s_hl = Prilavel.Shdvr.add_msg_item(s_msg, Prilavel.Shdvr.I_U1, 1, li)
+								s_hl = Prilavel.Shdvr.add_msg_item(s_msg, Prilavel.Shdvr.I_L, 0, IntPtr.Zero)
 								r = Prilavel.Shdvr.Send(chno, s_buf, s_hl, s_len)
 
 							Case &H501, &H60B 'S5F1 or S6F11
 								li = 0
-								s_hl = Prilavel.Shdvr.add_msg_item(s_msg, 32, 1, li)
+								s_hl = Prilavel.Shdvr.add_msg_item(s_msg, Prilavel.Shdvr.I_B, 1, li)
 								r = Prilavel.Shdvr.Send(chno, s_buf, s_hl, s_len)
 
 							Case Else

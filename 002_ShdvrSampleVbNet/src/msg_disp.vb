@@ -22,7 +22,7 @@ Public Class msg_disp
 	Public Shared Sub OutText(ByVal str As String)
         Dim ptr As IntPtr = Marshal.StringToCoTaskMemAnsi(str)
 
-        Call WinAPI.SendMessage(h_main, wm_class.WM_log, ptr, CType(0, IntPtr))
+        Call WinAPI.SendMessage(h_main, wm_class.WM_log, ptr, IntPtr.Zero)
         Marshal.FreeCoTaskMem(ptr)
 
     End Sub
@@ -102,14 +102,14 @@ Public Class msg_disp
 
                 item_code = Shdvr.get_item_code_size(def, item_code, sub_code, IntPtr.Zero)
 
-				If item_code = -1 Then
+				If item_code = Shdvr.EI_NO_MORE_ITEM Then
 					If level_n(0) <> 0 Then OutLog(">")
 					Exit While
 				End If
 
 				Select Case (item_code)
 
-                    Case 0
+                    Case Shdvr.I_L
                         n = disp_L(def, level_ctl)
                         If level_ctl + 1 >= level_n.Length Then
                             ReDim Preserve level_n(level_n.Length * 2 - 1)
@@ -124,59 +124,59 @@ Public Class msg_disp
                             End If
                         End If
 
-                    Case &H20
+                    Case Shdvr.I_B
                         disp_B(def, level_ctl)
                         ck_level(level_ctl, level_n)
 
-                    Case &H40
+                    Case Shdvr.I_A
                         disp_A(def, level_ctl)
                         ck_level(level_ctl, level_n)
 
-                    Case &H44
+                    Case Shdvr.I_J
                         disp_J(def, level_ctl)
                         ck_level(level_ctl, level_n)
 
-                    Case &H24
+                    Case Shdvr.I_BOOL
                         disp_BOOL(def, level_ctl)
                         ck_level(level_ctl, level_n)
 
-                    Case &H64
+                    Case Shdvr.I_I1
                         disp_I1(def, level_ctl)
                         ck_level(level_ctl, level_n)
 
-                    Case &H68
+                    Case Shdvr.I_I2
                         disp_I2(def, level_ctl)
                         ck_level(level_ctl, level_n)
 
-                    Case &H70
+                    Case Shdvr.I_I4
                         disp_I4(def, level_ctl)
                         ck_level(level_ctl, level_n)
 
-                    Case &H60
+                    Case Shdvr.I_I8
                         disp_I8(def, level_ctl)
                         ck_level(level_ctl, level_n)
 
-                    Case &HA4
+                    Case Shdvr.I_U1
                         disp_U1(def, level_ctl)
                         ck_level(level_ctl, level_n)
 
-                    Case &HA8
+                    Case Shdvr.I_U2
                         disp_U2(def, level_ctl)
                         ck_level(level_ctl, level_n)
 
-                    Case &HB0
+                    Case Shdvr.I_U4
                         disp_U4(def, level_ctl)
                         ck_level(level_ctl, level_n)
 
-                    Case &HA0
+                    Case Shdvr.I_U8
                         disp_U8(def, level_ctl)
                         ck_level(level_ctl, level_n)
 
-                    Case &H90
+                    Case Shdvr.I_F
                         disp_F4(def, level_ctl)
                         ck_level(level_ctl, level_n)
 
-                    Case &H80
+                    Case Shdvr.I_D
                         disp_F8(def, level_ctl)
                         ck_level(level_ctl, level_n)
 
@@ -195,7 +195,7 @@ Public Class msg_disp
 
 		Dim n As Integer
 
-		n = Shdvr.get_data_item(mdef, 0, 1, IntPtr.Zero)
+		n = Shdvr.get_data_item(mdef, Shdvr.I_L, 1, IntPtr.Zero)
 
         OutText(make_indent(level))
 
@@ -216,7 +216,7 @@ Public Class msg_disp
 		Dim n, i, m As Integer
 		Dim str As String
 
-		n = Shdvr.get_data_item(mdef, &H20, 32, b(0))
+		n = Shdvr.get_data_item(mdef, Shdvr.I_B, 32, b(0))
 
         OutText(make_indent(level))
         If n = 0 Then
@@ -243,7 +243,7 @@ Public Class msg_disp
 		Dim n, i, m As Integer
 		Dim str As String
 
-		n = Shdvr.get_data_item(mdef, &H24, 32, b(0))
+		n = Shdvr.get_data_item(mdef, Shdvr.I_BOOL, 32, b(0))
 
         OutText(make_indent(level))
         If n = 0 Then
@@ -269,7 +269,7 @@ Public Class msg_disp
         Dim p As IntPtr = Marshal.AllocCoTaskMem(1024 + 1)
 
 
-        n = Shdvr.get_data_item(mdef, &H40, 1024, p)
+        n = Shdvr.get_data_item(mdef, Shdvr.I_A, 1024, p)
 
         OutText(make_indent(level))
         If n = 0 Then
@@ -296,7 +296,7 @@ Public Class msg_disp
 		Dim p As IntPtr = Marshal.AllocCoTaskMem(1024 + 1)
 
 
-		n = Shdvr.get_data_item(mdef, &H44, 1024, p)
+		n = Shdvr.get_data_item(mdef, Shdvr.I_J, 1024, p)
 
         OutText(make_indent(level))
         If n = 0 Then
@@ -321,7 +321,7 @@ Public Class msg_disp
 		Dim n, m, i As Integer
 		Dim str As String
 
-		n = Shdvr.get_data_item(mdef, &H64, 32, b(0))
+		n = Shdvr.get_data_item(mdef, Shdvr.I_I1, 32, b(0))
 
         OutText(make_indent(level))
         If n = 0 Then
@@ -349,7 +349,7 @@ Public Class msg_disp
 		Dim n, m, i As Integer
 		Dim str As String
 
-		n = Shdvr.get_data_item(mdef, &H68, 32, b(0))
+		n = Shdvr.get_data_item(mdef, Shdvr.I_I2, 32, b(0))
 
         OutText(make_indent(Level))
         If n = 0 Then
@@ -377,7 +377,7 @@ Public Class msg_disp
 		Dim n, i, m As Integer
 		Dim str As String
 
-		n = Shdvr.get_data_item(mdef, &H70, 32, b(0))
+		n = Shdvr.get_data_item(mdef, Shdvr.I_I4, 32, b(0))
 
         OutText(make_indent(level))
         If n = 0 Then
@@ -405,7 +405,7 @@ Public Class msg_disp
 		Dim n, i, m As Integer
 		Dim str As String
 
-		n = Shdvr.get_data_item(mdef, &H60, 32, b(0))
+		n = Shdvr.get_data_item(mdef, Shdvr.I_I8, 32, b(0))
 
         OutText(make_indent(level))
         If n = 0 Then
@@ -432,7 +432,7 @@ Public Class msg_disp
 		Dim n, i, m As Integer
 		Dim str As String
 
-		n = Shdvr.get_data_item(mdef, &HA4, 32, b(0))
+		n = Shdvr.get_data_item(mdef, Shdvr.I_U1, 32, b(0))
 
         OutText(make_indent(level))
         If n = 0 Then
@@ -459,7 +459,7 @@ Public Class msg_disp
         Dim n, i, m As Integer
         Dim str As String
 
-        n = Shdvr.get_data_item(mdef, &HA8, 32, b(0))
+        n = Shdvr.get_data_item(mdef, Shdvr.I_U2, 32, b(0))
 
         OutText(make_indent(level))
         If n = 0 Then
@@ -486,7 +486,7 @@ Public Class msg_disp
 		Dim n, i, m As Integer
 		Dim str As String
 
-		n = Shdvr.get_data_item(mdef, &HB0, 32, b(0))
+		n = Shdvr.get_data_item(mdef, Shdvr.I_U4, 32, b(0))
 
         OutText(make_indent(level))
         If n = 0 Then
@@ -513,7 +513,7 @@ Public Class msg_disp
         Dim n, i, m As Integer
         Dim str As String
 
-        n = Shdvr.get_data_item(mdef, &HA0, 32, b(0))
+        n = Shdvr.get_data_item(mdef, Shdvr.I_U8, 32, b(0))
 
         OutText(make_indent(level))
         If n = 0 Then
@@ -541,7 +541,7 @@ Public Class msg_disp
         Dim n, i, m As Integer
         Dim str As String
 
-        n = Shdvr.get_data_item(mdef, &H90, 32, b(0))
+        n = Shdvr.get_data_item(mdef, Shdvr.I_F, 32, b(0))
 
         OutText(make_indent(level))
         If n = 0 Then
@@ -568,7 +568,7 @@ Public Class msg_disp
         Dim n, i, m As Integer
         Dim str As String
 
-        n = Shdvr.get_data_item(mdef, &H80, 32, b(0))
+        n = Shdvr.get_data_item(mdef, Shdvr.I_D, 32, b(0))
 
         OutText(make_indent(level))
         If n = 0 Then

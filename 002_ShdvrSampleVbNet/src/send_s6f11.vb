@@ -43,41 +43,41 @@ Public Class send_s6f11
 
 
 			len = Shdvr.set_msg_head(msgb, sendmsg, 1024, 6, 11, 1, sybt)
-			len = Shdvr.add_msg_item(msgb, 0, 3, IntPtr.Zero)
+			len = Shdvr.add_msg_item(msgb, Shdvr.I_L, 3, IntPtr.Zero)
 			ui4 = 1122
-			len = Shdvr.add_msg_item(msgb, &HB0, 1, ui4)
+			len = Shdvr.add_msg_item(msgb, Shdvr.I_U4, 1, ui4)
 
 			ui4 = 3456
-			len = Shdvr.add_msg_item(msgb, &HB0, 1, ui4)
+			len = Shdvr.add_msg_item(msgb, Shdvr.I_U4, 1, ui4)
 
-			len = Shdvr.add_msg_item(msgb, 0, 2, IntPtr.Zero) ' // L[ 2 ] Specified Message ID
+			len = Shdvr.add_msg_item(msgb, Shdvr.I_L, 2, IntPtr.Zero) ' // L[ 2 ] Specified Message ID
 
-			len = Shdvr.add_msg_item(msgb, 0, 2, IntPtr.Zero) ' // L[ 2 ] Specified Message ID
+			len = Shdvr.add_msg_item(msgb, Shdvr.I_L, 2, IntPtr.Zero) ' // L[ 2 ] Specified Message ID
 
 			ui4 = 1200
-			len = Shdvr.add_msg_item(msgb, &HB0, 1, ui4)
-			len = Shdvr.add_msg_item(msgb, 0, 2, IntPtr.Zero)
+			len = Shdvr.add_msg_item(msgb, Shdvr.I_U4, 1, ui4)
+			len = Shdvr.add_msg_item(msgb, Shdvr.I_L, 2, IntPtr.Zero)
 
 			strbtf = "CAR0001"
 
-			len = Shdvr.add_msg_item(msgb, &H40, 16, strbtf)
+			len = Shdvr.add_msg_item(msgb, Shdvr.I_A, 16, strbtf)
 
 			ui2 = 1
-			len = Shdvr.add_msg_item(msgb, &HA8, 1, ui2)
-			len = Shdvr.add_msg_item(msgb, 0, 2, IntPtr.Zero) ' // L[ 2 ] Specified Message ID
+			len = Shdvr.add_msg_item(msgb, Shdvr.I_U2, 1, ui2)
+			len = Shdvr.add_msg_item(msgb, Shdvr.I_L, 2, IntPtr.Zero) ' // L[ 2 ] Specified Message ID
 
 			ui4 = 1201
-			len = Shdvr.add_msg_item(msgb, &HB0, 1, ui4)
-			len = Shdvr.add_msg_item(msgb, 0, 2, IntPtr.Zero) ' // L[ 2 ] Specified Message ID
+			len = Shdvr.add_msg_item(msgb, Shdvr.I_U4, 1, ui4)
+			len = Shdvr.add_msg_item(msgb, Shdvr.I_L, 2, IntPtr.Zero) ' // L[ 2 ] Specified Message ID
 
 			strbtf = "RCP001"
-			len = Shdvr.add_msg_item(msgb, &H40, 16, strbtf)
+			len = Shdvr.add_msg_item(msgb, Shdvr.I_A, 16, strbtf)
 
 
 			strbtf1 = "PRJ001"
 
 
-			len = Shdvr.add_msg_item(msgb, &H40, 16, strbtf1)
+			len = Shdvr.add_msg_item(msgb, Shdvr.I_A, 16, strbtf1)
 
 
 			rc = Shdvr.SendRecv(chno, msgb.text, len, recvmsg, 32, sat, IntPtr.Zero)
