@@ -24,7 +24,7 @@ namespace PrinoRix
         void poll_thread()
         {
             int st, ei;
-            int rlen = 0;
+            int recv_ei = 0;
             // Receive and reply buffers are 4096 bytes each, and the same size is passed to Recv
             // and set_msg_head, so changing one means changing all three.
             IntPtr msg = Marshal.AllocCoTaskMem(1024 * 4);
@@ -42,21 +42,21 @@ namespace PrinoRix
             {
                 while (stop_flag == 0)
                 {
-                    int msgsocket = 0;
-                    // RecvCk returns 1 when a message is waiting; msgsocket then receives its
+                    int msglen = 0;
+                    // RecvCk returns 1 when a message is waiting; msglen then receives its
                     // size, and the same variable receives the length from Recv.
-                    st = Shdvr.RecvCk(chno, ref msgsocket);
+                    st = Shdvr.RecvCk(chno, ref msglen);
                     if (st == 1)
                     {
-                        st = Shdvr.Recv(chno, msg, 1024 * 4, ref msgsocket, ref rlen);
+                        st = Shdvr.Recv(chno, msg, 1024 * 4, ref msglen, ref recv_ei);
                         if (st == 0)
                         {
                             // Log Display Recieve Message
-                            msg_disp.disp_msg_detail(msg, msgsocket, 2);
+                            msg_disp.disp_msg_detail(msg, msglen, 2);
 
                             // The received message is parsed from its own length, so the header
                             // and items read below come from this message only.
-                            Shdvr.get_msg_init(ref recvmsg, msg, msgsocket);
+                            Shdvr.get_msg_init(ref recvmsg, msg, msglen);
                             Shdvr.get_msg_head(ref recvmsg, ref s, ref f, ref w, sybt);
                             // The reply header uses the received stream with function plus one and
                             // the received system bytes, so the host can match the reply to its

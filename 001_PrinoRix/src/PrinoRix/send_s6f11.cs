@@ -72,10 +72,10 @@ namespace PrinoRix
 
                 // len is the value returned by the last add_msg_item, used as the send length; the
                 // reply buffer limit passed here is 32 bytes.
-                int t3_timeout = Shdvr.SendRecv(chno, smsg.text, len, rptr, 32, ref rlen, IntPtr.Zero);
+                int ret = Shdvr.SendRecv(chno, smsg.text, len, rptr, 32, ref rlen, IntPtr.Zero);
                 //Log Display
                 msg_disp.disp_msg_detail(sptr, len, 1);
-                if (t3_timeout == 0)
+                if (ret == 0)
                 {
                     //Log Display
                     msg_disp.disp_msg_detail(rptr, rlen, 2);
