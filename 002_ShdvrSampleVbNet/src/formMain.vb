@@ -797,15 +797,15 @@ Public Class poll_msg
 
 	Private Sub poll_thread()
 		Dim r As Integer
-		Dim In_head_len As Integer
-		Dim in_bit As Integer : Dim in_dev(3) As Byte
+		Dim in_f As Integer
+		Dim in_w As Integer : Dim in_sybt(3) As Byte
 		Dim r_opt As Integer = 0
 		Dim r_items As Integer
 
 		'受信バッファ
 		Dim r_buf As IntPtr : Const r_bufs As Integer = 4096
 		Dim r_msg As Prilavel.Shdvr.TMSG_DEF
-		Dim r_head_len, r_len As Integer
+		Dim in_s, r_len As Integer
 
 		'送信バッファ
 		Dim s_buf As IntPtr : Const s_bufs As Integer = 4096
@@ -816,9 +816,9 @@ Public Class poll_msg
 		r_buf = AllocCoTaskMem(r_bufs)
 		s_buf = AllocCoTaskMem(s_bufs)
 
-		r_head_len = 0
-		In_head_len = 0
-		in_bit = 0
+		in_s = 0
+		in_f = 0
+		in_w = 0
 		s_len = 0
 
 		Try
@@ -835,19 +835,19 @@ Public Class poll_msg
 						msg_disp.disp_msg_detail(r_buf, r_len, 2)
 
 						Prilavel.Shdvr.get_msg_init(r_msg, r_buf, r_len)
-						' The stream in r_head_len and the function in In_head_len together form the
-						' dispatch key below. in_dev is passed on into the reply header.
-						Prilavel.Shdvr.get_msg_head(r_msg, r_head_len, In_head_len, in_bit, in_dev)
-						' The reply header takes the request's stream and in_dev, with function
+						' The stream in in_s and the function in in_f together form the
+						' dispatch key below. in_sybt is passed on into the reply header.
+						Prilavel.Shdvr.get_msg_head(r_msg, in_s, in_f, in_w, in_sybt)
+						' The reply header takes the request's stream and in_sybt, with function
 						' set to the request's function plus one. It is built before dispatch, so
 						' each case only appends items. It is sized with r_bufs, which matches
 						' s_buf only while r_bufs and s_bufs are both 4096.
-						s_hl = Prilavel.Shdvr.set_msg_head(s_msg, s_buf, r_bufs, r_msg.s, r_msg.f + 1, 0, in_dev)
+						s_hl = Prilavel.Shdvr.set_msg_head(s_msg, s_buf, r_bufs, r_msg.s, r_msg.f + 1, 0, in_sybt)
 
-						' The dispatch key is r_head_len * 256 + In_head_len, so each label packs
+						' The dispatch key is in_s * 256 + in_f, so each label packs
 						' a stream and a function. For example, 1 and 13 give &H10D, and 6 and 11
 						' give &H60B.
-						Select Case (r_head_len * 256 + In_head_len)
+						Select Case (in_s * 256 + in_f)
 							Case &H10D      'S1F13
 								' r_items selects the reply. A value of 0 gets a reply with the
 								' two identity strings, 2 gets an empty list, and any other value
@@ -905,8 +905,8 @@ Public Class poll_msg
 							Case Else
 								' Any message not listed gets a header-only reply with function 0,
 								' except stream 9, which never gets a reply.
-								If (r_head_len <> 9) Then
-									s_hl = Prilavel.Shdvr.set_msg_head(s_msg, s_buf, s_bufs, r_msg.s, 0, 0, in_dev)
+								If (in_s <> 9) Then
+									s_hl = Prilavel.Shdvr.set_msg_head(s_msg, s_buf, s_bufs, r_msg.s, 0, 0, in_sybt)
 									r = Prilavel.Shdvr.Send(chno, s_buf, s_hl, s_len)
 								End If
 						End Select

@@ -58,20 +58,20 @@ Public Class msg_disp
     End Sub
 
 	Public Shared Sub disp_msg_detail(ByVal rmsg As IntPtr, ByVal msg_len As Integer, ByVal rs_flag As Integer)
-        Dim i, rc, n, level_ctl, item_code, sub_code, prev_level As Integer
+        Dim i, rc, n, level_ctl, item_code, size, err As Integer
         Dim level_n(63) As Integer
 
-        Dim d_id As Integer = 0
-        Dim w_id As Integer = 0
+        Dim msg_s As Integer = 0
+        Dim msg_f As Integer = 0
         Dim sybt() As Byte = New Byte(3) {}
-        Dim w_len As Integer = 0
+        Dim msg_w As Integer = 0
 
 
 		Dim def As Shdvr.TMSG_DEF = New Shdvr.TMSG_DEF
 
 
 		rc = Shdvr.get_msg_init(def, rmsg, msg_len)
-        rc = Shdvr.get_msg_head(def, d_id, w_id, w_len, sybt)
+        rc = Shdvr.get_msg_head(def, msg_s, msg_f, msg_w, sybt)
 
 		SyncLock syncObjectLog
 
@@ -83,7 +83,7 @@ Public Class msg_disp
 				OutText("[R] ")
 			End If
 
-            OutText("S" + d_id.ToString + "F" + w_id.ToString + " W=" + w_len.ToString + " sybt=")
+            OutText("S" + msg_s.ToString + "F" + msg_f.ToString + " W=" + msg_w.ToString + " sybt=")
 
             For i = 0 To 3
                 OutText(sybt(i).ToString("X2"))
@@ -93,14 +93,14 @@ Public Class msg_disp
             OutLog("")
 
 
-            prev_level = 0
+            err = 0
             level_ctl = 0
             item_code = 0
-            sub_code = 0
+            size = 0
 
-            While prev_level = 0
+            While err = 0
 
-                item_code = Shdvr.get_item_code_size(def, item_code, sub_code, IntPtr.Zero)
+                item_code = Shdvr.get_item_code_size(def, item_code, size, IntPtr.Zero)
 
 				If item_code = Shdvr.EI_NO_MORE_ITEM Then
 					If level_n(0) <> 0 Then OutLog(">")
@@ -182,7 +182,7 @@ Public Class msg_disp
 
                     Case Else
                         OutLog(" ItemError " + item_code.ToString)
-                        prev_level = 1
+                        err = 1
 
                 End Select
 			End While

@@ -33,9 +33,9 @@ Public Class send_s6f11
         Dim sybt(3) As Byte
         Dim strbtf, strbtf1 As String
         Dim recvmsg, sendmsg As IntPtr
-		Dim sat As Integer
+		Dim rlen As Integer
 
-		sat = 0
+		rlen = 0
         recvmsg = Marshal.AllocCoTaskMem(1024)
         sendmsg = Marshal.AllocCoTaskMem(1024)
 
@@ -80,11 +80,11 @@ Public Class send_s6f11
 			len = Shdvr.add_msg_item(msgb, Shdvr.I_A, 16, strbtf1)
 
 
-			rc = Shdvr.SendRecv(chno, msgb.text, len, recvmsg, 32, sat, IntPtr.Zero)
+			rc = Shdvr.SendRecv(chno, msgb.text, len, recvmsg, 32, rlen, IntPtr.Zero)
 			msg_disp.disp_msg_detail(sendmsg, len, 1)
 
 			If rc = 0 Then
-				msg_disp.disp_msg_detail(recvmsg, sat, 2)
+				msg_disp.disp_msg_detail(recvmsg, rlen, 2)
             End If
 			Threading.Thread.Sleep(1000)
 
